@@ -1,0 +1,4 @@
+Partial Class BlocklistSendPromptDialog
+    Inherits System.Windows.Forms.Form
+
+End Class

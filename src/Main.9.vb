@@ -23,9 +23,6 @@ Partial Public Class Main
     Inherits System.Windows.Forms.Form
     Implements IMessageFilter
 
-    ' If an incoming position report implies a travel speed above this value
-    ' (Earth-surface speed), the update is treated as garbage and rejected.
-    Private Const MaximumPlausibleSpeedKmh As Double = 500.0
 
     ' Stations that are permitted to travel faster than the plausibility speed
     ' limit (currently only the Space Station / ISS on APRS-IS).

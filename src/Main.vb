@@ -414,7 +414,6 @@ Partial Public Class Main
     ''' 2000 ms is a two-second retry interval for the popup timer.
     ''' </summary>
     Private Const AuthorPopupRetryMs As Integer = 2000
-    Private Const AuthorStatusToolTipNoUnread As String = "Notes from Sam, N0CALL - click to open"
 
     ' An APRS message may be at most 67 bytes.
     Friend Const MaximumMessageBytes As Integer = 67

@@ -16,10 +16,6 @@ Partial Public Class Options
     ' <see cref="DataLocationService.SaveDataFolderChoice"/>), so cancelling leaves the
     ' current locations untouched.
 
-    ''' <summary>
-    ''' 1024 × 1024, so byte counts are shown in binary megabytes: 52428800 bytes shows as 50 MB.
-    ''' </summary>
-    Private Const BytesPerMegabyte As Double = 1048576.0
 
     Private Sub leftIconButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles leftIconButton.Click
         ' Steps back one character code. Going below 33 wraps to 127 and switches to the other

@@ -962,9 +962,9 @@ Public NotInheritable Class AdsbOverlayManager
         Dim snapshot As AdsbSnapshot = _snapshot
         ' Until the first snapshot is applied, the pill shows a starting message.
         Dim text As String = If(snapshot Is Nothing, "Aircraft: starting...", snapshot.StatusText)
-        ' Any status other than Ok draws the pill amber with dark text instead of dark with
+        ' Any status other than Normal draws the pill amber with dark text instead of dark with
         ' white text.
-        Dim isProblem As Boolean = snapshot IsNot Nothing AndAlso snapshot.Status <> AdsbSnapshotStatus.Ok
+        Dim isProblem As Boolean = snapshot IsNot Nothing AndAlso snapshot.Status <> AdsbStatusKind.Normal
 
         Dim textSize As SizeF = g.MeasureString(text, _pillFont)
         ' For example, text measuring 100.3 by 15.2 px gives a pill 125 by 26 px with corner

@@ -214,7 +214,7 @@ Public NotInheritable Class AnsrvrService
             EnsureLoaded()
             Dim fromServer As Boolean = AnsrvrProtocol.IsServerCallsign(fromCall)
             Dim parsed = AnsrvrProtocol.Parse(body, fromServer)
-            If parsed.Kind = AnsrvrMessageKind.None Then
+            If parsed.Kind = AnsrvrMessageKind.Unrecognised Then
                 ' The server sends list continuations and INFO descriptions as text the parser
                 ' does not recognise, so such text gets a second look.
                 If fromServer Then HandleUnrecognisedServerText(parsed.Text)

@@ -63,6 +63,15 @@ Public Enum FireCategoryFilter
     All = 15
 End Enum
 
+''' <summary>
+''' How the packet filter treats the stations its criteria match: Include shows only those, Exclude
+''' hides them and shows the rest.
+''' </summary>
+Public Enum FilterMode
+    Include = 0
+    Exclude = 1
+End Enum
+
 Friend Enum GisImportFormat
     Gpx = 0
     Kml = 1

@@ -242,4 +242,16 @@ Friend NotInheritable Class GisImport
 
     End Property
 
+    ''' <summary>
+    ''' True when the map object is one of this import's routes, polygons, waypoints or track
+    ''' labels, so an export can pick this import's items out of a shared overlay.
+    ''' </summary>
+    Friend Function Contains(item As Object) As Boolean
+
+        If item Is Nothing Then Return False
+        Return Routes.Contains(TryCast(item, GMapRoute)) OrElse Polygons.Contains(TryCast(item, GMapPolygon)) OrElse
+            Waypoints.Contains(TryCast(item, GMapMarker)) OrElse TrackLabels.Contains(TryCast(item, GMapMarker))
+
+    End Function
+
 End Class

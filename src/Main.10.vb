@@ -295,8 +295,8 @@ Partial Public Class Main
         msg.IsRejected = False
         MessageStore.Save()
         MessagingForm.OnStoreChanged(MessageFolder.Sent)
-        ' Messages whose Via matches TOCALL are resent over RF; all others go through APRS-IS.
-        Dim source = If(msg.Via = TOCALL, dataSource.RF, dataSource.APRSIS)
+        ' Messages whose Via is RF are resent over RF; all others go through APRS-IS.
+        Dim source = If(msg.Via = MessageVia.RF, dataSource.RF, dataSource.APRSIS)
 
         ' Re-enqueue with RetryCount reset to 0 and NextRetryAt = now + RetryDelays(0)
         _pendingRetries(PendingRetryKey(msg.ToCall, msg.MsgNumber)) = New PendingRetry() With {

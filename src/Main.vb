@@ -191,7 +191,7 @@ Partial Public Class Main
     ''' the UI thread, so its handler can change this dictionary and the controls without
     ''' marshaling.
     ''' </summary>
-    Private _pendingRetries As Dictionary(Of String, PendingRetry)
+    Private _pendingRetries As New Dictionary(Of String, PendingRetry)
     Private _retryTimer As System.Windows.Forms.Timer
 
     ' Auto Answer Service
@@ -200,7 +200,7 @@ Partial Public Class Main
     ''' Time of the last auto-answer for each String key. With a 15-minute cooldown, a reply sent at
     ''' 10:00 means another from the same key is held back until 10:15.
     ''' </summary>
-    Private _lastAutoAnswerSent As Dictionary(Of String, DateTime)
+    Private _lastAutoAnswerSent As New Dictionary(Of String, DateTime)
 
     ' Automatic-acknowledgment duplicate suppression
     Private Const AckSuppressionWindowSeconds As Integer = 30
@@ -208,7 +208,7 @@ Partial Public Class Main
     ''' Time of the last acknowledgment for each key. Within the 30-second window a repeat is
     ''' suppressed, so a message copy heard again 20 seconds later gets no second acknowledgment.
     ''' </summary>
-    Private _lastAckSent As Dictionary(Of String, DateTime)
+    Private _lastAckSent As New Dictionary(Of String, DateTime)
 
     ' APRS-IS in-message deduplication (IGate duplicate suppression)
     Private Const UnnumberedMessageDedupeWindowSeconds As Integer = 30
@@ -221,7 +221,7 @@ Partial Public Class Main
     ''' ReadOnly means only a constructor can assign this reference; the service's own state can
     ''' still change.
     ''' </summary>
-    Private ReadOnly _telemetryService As TelemetryService
+    Private ReadOnly _telemetryService As New TelemetryService
 
     ''' <summary>
     ''' Connection state for the internet link: the time of the last received data, a flag for a
@@ -279,19 +279,19 @@ Partial Public Class Main
     ''' A dedicated lock object for the IGate transmit tables below. Dictionary(Of TKey, TValue) is
     ''' not safe when several threads write to it at once.
     ''' </summary>
-    Private ReadOnly _txIGateLock As Object
+    Private ReadOnly _txIGateLock As New Object
     ''' <summary>
     ''' ReadOnly collections: the references are fixed once the constructor runs, while their
     ''' entries are still added and removed.
     ''' </summary>
-    Private ReadOnly _rfDirectHeard As Dictionary(Of String, DateTime)
-    Private ReadOnly _rfAnyHeard As Dictionary(Of String, DateTime)
-    Private ReadOnly _txIGateCourtesyRemaining As Dictionary(Of String, CourtesyCredit)
+    Private ReadOnly _rfDirectHeard As New Dictionary(Of String, DateTime)
+    Private ReadOnly _rfAnyHeard As New Dictionary(Of String, DateTime)
+    Private ReadOnly _txIGateCourtesyRemaining As New Dictionary(Of String, CourtesyCredit)
     ''' <summary>
     ''' Send timestamps grouped under an Integer key, one list of DateTime values per key, from
     ''' which the sends inside a time window can be counted.
     ''' </summary>
-    Private ReadOnly _txIGateSendTimestamps As Dictionary(Of Integer, List(Of DateTime))
+    Private ReadOnly _txIGateSendTimestamps As New Dictionary(Of Integer, List(Of DateTime))
 
     ''' <summary>
     ''' Overlay managers for radar, warnings, wildfires, aircraft, the space station and satellites,
@@ -309,8 +309,8 @@ Partial Public Class Main
     ''' Aircraft list and area stores are ReadOnly, so one instance of each lasts for the life of
     ''' the form.
     ''' </summary>
-    Private ReadOnly _adsbLists As AdsbAircraftLists
-    Private ReadOnly _adsbAreas As AdsbAreaStore
+    Private ReadOnly _adsbLists As New AdsbAircraftLists
+    Private ReadOnly _adsbAreas As New AdsbAreaStore
     Private _adsbList As AdsbListForm
     Private _lastAdsbSnapshot As AdsbSnapshot
     Private _adsbAprs As AdsbAprsRelayService
@@ -320,8 +320,8 @@ Partial Public Class Main
     ''' Tree nodes indexed by String, so a station's node can be found with a lookup rather than by
     ''' walking the tree. Friend lets other types in the same assembly reach it.
     ''' </summary>
-    Private _treeParents As Dictionary(Of String, TreeNode)
-    Friend _treeNodeCache As Dictionary(Of String, TreeNode)
+    Private _treeParents As New Dictionary(Of String, TreeNode)
+    Friend _treeNodeCache As New Dictionary(Of String, TreeNode)
     Friend _lastHeardFilter As LastHeardFilterController
     ''' <summary>
     ''' Remembers whether an alert was already raised for being inside a warning area, so the same
@@ -334,8 +334,8 @@ Partial Public Class Main
     ''' 25-hour-old reading exceeds the 24-hour limit.
     ''' </summary>
     Private Const WeatherMenuMaximumAgeHours As Double = 24
-    Private ReadOnly _latestWeather As Dictionary(Of String, StationWeather)
-    Private ReadOnly _stationMenuExtraItems As List(Of ToolStripMenuItem)
+    Private ReadOnly _latestWeather As New Dictionary(Of String, StationWeather)
+    Private ReadOnly _stationMenuExtraItems As New List(Of ToolStripMenuItem)
     ''' <summary>
     ''' At most 3 links are taken from a comment, and a displayed link is capped at 48 characters.
     ''' </summary>
@@ -360,8 +360,8 @@ Partial Public Class Main
     ''' <summary>
     ''' ReadOnly duplicate-position filter; one instance lasts for the life of the form.
     ''' </summary>
-    Private ReadOnly _positionDuplicateFilter As PositionDuplicateFilter
-    Private _aprsDeviceIdentifier As AprsDeviceIdentifier
+    Private ReadOnly _positionDuplicateFilter As New PositionDuplicateFilter
+    Private _aprsDeviceIdentifier As New AprsDeviceIdentifier(Path.Combine(_applicationPath, DeviceDatabaseFolder, DeviceDatabaseFileName))
     ''' <summary>
     ''' Relative folder and file name of the device-identification JSON database. UnknownDeviceText
     ''' is the text shown when no device is matched.
@@ -374,7 +374,7 @@ Partial Public Class Main
     ''' A reassembler of the nested type TncConnection.YaesuPacketReassembler, held here for
     ''' simulation input.
     ''' </summary>
-    Private ReadOnly _simulationYaesuReassembler As TncConnection.YaesuPacketReassembler
+    Private ReadOnly _simulationYaesuReassembler As New TncConnection.YaesuPacketReassembler
     Private serialPorts As String()
     ''' <summary>
     ''' Background threads for GPS and internet reading. Code on these threads must marshal back to
@@ -427,7 +427,7 @@ Partial Public Class Main
     ' Transmit blocks (one per radio block or one APRS-IS line) already surfaced to
     ' the status log, so a block is reported once no matter how many used channels
     ' return the same error. Keyed by the block text.
-    Private ReadOnly _reportedTransmitBlocks As HashSet(Of String)
+    Private ReadOnly _reportedTransmitBlocks As New HashSet(Of String)
 
     ''' <summary>
     ''' The only two layout values; the thread layout keeps one conversation window per callsign in
@@ -437,7 +437,7 @@ Partial Public Class Main
     Public Const MessagingLayoutThread As String = "Thread"
 
     ' Conversation form per callsign when the Thread layout is active.
-    Private ReadOnly _messageThreads As Dictionary(Of String, MessageThreadForm)
+    Private ReadOnly _messageThreads As New Dictionary(Of String, MessageThreadForm)
     Private _ansrvrGroupsForm As AnsrvrGroupsForm
     Private _lastToastCallsign As String
 
@@ -452,8 +452,8 @@ Partial Public Class Main
     ''' </summary>
     Private Const NmeaMotionMaxAgeSeconds As Integer = 30
     Private Const NmeaMotionMaxStations As Integer = 500
-    Private ReadOnly _nmeaMotionLock As Object
-    Private ReadOnly _nmeaMotionByStation As Dictionary(Of String, NmeaMotion)
+    Private ReadOnly _nmeaMotionLock As New Object
+    Private ReadOnly _nmeaMotionByStation As New Dictionary(Of String, NmeaMotion)
     ''' <summary>
     ''' Text shown for the Mic-E emergency status, which the Mic-E position format defines as one of
     ''' its message codes.
@@ -472,7 +472,7 @@ Partial Public Class Main
     Private Const EstimatedCourseMinimumDistanceKm As Double = 0.05
     Private Const EstimatedCourseMaximumAgeMinutes As Double = 10
     Private Const EstimatedCourseCleanupCount As Integer = 2000
-    Private ReadOnly _estimatedCourses As Dictionary(Of String, EstimatedCourse)
+    Private ReadOnly _estimatedCourses As New Dictionary(Of String, EstimatedCourse)
     ''' <summary>
     ''' A 10-second window given as a Double, so it can be compared directly with
     ''' TimeSpan.TotalSeconds.
@@ -483,7 +483,7 @@ Partial Public Class Main
     ''' Integer keys already reported as unavailable, so each one is logged only once; HashSet.Add
     ''' returns False for a key that is already present.
     ''' </summary>
-    Private ReadOnly _reportedMicEUnavailable As HashSet(Of Integer)
+    Private ReadOnly _reportedMicEUnavailable As New HashSet(Of Integer)
 
     ''' <summary>
     ''' The namespace URIs of the two published GPX schema versions, 1.0 and 1.1. An element is
@@ -497,11 +497,11 @@ Partial Public Class Main
     ''' separators or exponents, so "-12.5" parses while "1,234.5" and "1e3" fail.
     ''' </summary>
     Private Const XmlDecimalStyles As NumberStyles = NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint
-    Private ReadOnly _silentImportProblems As List(Of String)
+    Private ReadOnly _silentImportProblems As New List(Of String)
     Private _importedFilesForm As ImportedFilesForm
     Private _isMapContentChanged As Boolean
-    Private _removeImportMenuItems As List(Of ToolStripMenuItem)
-    Private _removeImportSeparators As List(Of ToolStripSeparator)
+    Private _removeImportMenuItems As New List(Of ToolStripMenuItem)
+    Private _removeImportSeparators As New List(Of ToolStripSeparator)
     Private _menuImport As GisImport
     ''' <summary>
     ''' Removal menu names are cut to 36 characters; TrackMenuIconEdit is a single pencil character
@@ -517,7 +517,7 @@ Partial Public Class Main
     ''' The original styles of tracks opened for editing, stored so the edit session can restore
     ''' them.
     ''' </summary>
-    Private ReadOnly _trackEditOriginals As List(Of OriginalTrackStyle)
+    Private ReadOnly _trackEditOriginals As New List(Of OriginalTrackStyle)
     Private _editTrackStyleMenuItem As ToolStripMenuItem
 
     ''' <summary>
@@ -543,7 +543,7 @@ Partial Public Class Main
     ''' block is logged once.
     ''' </summary>
     Private _adsbAprsConfirmedChannels As String
-    Private ReadOnly _reportedAdsbAprsBlocks As HashSet(Of String)
+    Private ReadOnly _reportedAdsbAprsBlocks As New HashSet(Of String)
     ''' <summary>
     ''' In the APRS object format, "*" marks a live object and "_" marks a killed one.
     ''' </summary>

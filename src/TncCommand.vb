@@ -98,7 +98,7 @@ Friend NotInheritable Class TncCommandFile
 
     Private Shared Function BuildFilePath(ByVal prefix As String, ByVal settings As TncSettings) As String
         ' Parts are joined as they are, so the configured folder must end with a separator.
-        Return _applicationPath &
+        Return Main._applicationPath &
             My.Settings.tncCommandFilePath &
             prefix &
             settings.TncType &
@@ -130,7 +130,7 @@ Friend NotInheritable Class TncCommandFile
         Dim values As New Dictionary(Of String, String)(StringComparer.Ordinal) From {
             {"[MYCALL]", My.Settings.aprsMyCallsign.Replace("Ø", "0")},
             {"[CTRLC]", ChrW(3)},
-            {"[GROUP]", toCallVersionNumber},
+            {"[GROUP]", Main.toCallVersionNumber},
             {"[PATH]", settings.Path},
             {"[GPSTEXT]", GpsTextValue},
             {"[UIDIGI]", settings.DigiPath},

@@ -708,7 +708,7 @@ Friend NotInheritable Class TncSettings
         Dim desiredFormat As BeaconPositionFormat =
             If(storedValue >= 0 AndAlso storedValue <= 2,
                 CType(storedValue, BeaconPositionFormat),
-                If(Me.IsLoRaTnc2, BeaconPositionFormat.Compressed, BeaconPositionFormat.MicE))
+                If(Me.IsLoRaTnc2, BeaconPositionFormat.CompressedBase91, BeaconPositionFormat.MicE))
 
         If desiredFormat = BeaconPositionFormat.MicE AndAlso Not Me.SupportsMicE Then
             isMicEUnavailable = True

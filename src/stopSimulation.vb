@@ -6,7 +6,7 @@ Public Class stopSimulation
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         ' Only sets the shared stop flag; this handler does not close the form.
-        _stopSimulation = True
+        Main._stopSimulation = True
     End Sub
 
 End Class

@@ -1,6 +1,6 @@
 Public Class tacticalcalledit
 
-    Dim data As Report
+    Dim data As Main.Report
     Dim callsign As String
 
     Private Sub tacticalcalledit_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
@@ -10,11 +10,11 @@ Public Class tacticalcalledit
     End Sub
 
     Private Sub tacticalcalledit_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        callsign = ContextMenuCallsign
+        callsign = Main.ContextMenuCallsign
         Me.Text = callsign
         Try
             ' Item throws when the callsign is no longer a key, so the form closes with Abort.
-            Me.data = stations.Item(callsign)
+            Me.data = Main.stations.Item(callsign)
             TextBox1.Text = ""
             If data.tacticalcallsign <> "" Then TextBox1.Text = data.tacticalcallsign
         Catch ex As Exception
@@ -40,12 +40,12 @@ Public Class tacticalcalledit
 
     Private Sub setTacticalCallsign()
         'save tactical callsign
-        If stations.Contains(callsign) = False Then
+        If Main.stations.Contains(callsign) = False Then
             Log("!!setTacticalCallsign: Station " & callsign & " is no longer in the stations collection")
             Exit Sub
         End If
         ' Read again because the entry may have been replaced while the form was open.
-        Me.data = stations.Item(callsign)
+        Me.data = Main.stations.Item(callsign)
         data.tacticalcallsign = TextBox1.Text
 
         'update the tooltip
@@ -61,8 +61,8 @@ Public Class tacticalcalledit
         'update the collection
         Try
             ' Remove must come first, because adding a key that is still present throws.
-            stations.Remove(callsign)
-            stations.Add(data, callsign)
+            Main.stations.Remove(callsign)
+            Main.stations.Add(data, callsign)
         Catch ex As Exception
         End Try
 

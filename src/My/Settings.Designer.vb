@@ -3328,6 +3328,1062 @@ Namespace My
                 Me("tnc2TxIGateRateLimit5Min") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbUseLocal() As Boolean
+            Get
+                Return CType(Me("adsbUseLocal"),Boolean)
+            End Get
+            Set
+                Me("adsbUseLocal") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property adsbUseAdsbLol() As Boolean
+            Get
+                Return CType(Me("adsbUseAdsbLol"),Boolean)
+            End Get
+            Set
+                Me("adsbUseAdsbLol") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbUseAdsbFi() As Boolean
+            Get
+                Return CType(Me("adsbUseAdsbFi"),Boolean)
+            End Get
+            Set
+                Me("adsbUseAdsbFi") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property adsbLocalBaseUrl() As String
+            Get
+                Return CType(Me("adsbLocalBaseUrl"),String)
+            End Get
+            Set
+                Me("adsbLocalBaseUrl") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbLocalUse978() As Boolean
+            Get
+                Return CType(Me("adsbLocalUse978"),Boolean)
+            End Get
+            Set
+                Me("adsbLocalUse978") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("60")>  _
+        Public Property adsbOnlineRefreshSeconds() As Integer
+            Get
+                Return CType(Me("adsbOnlineRefreshSeconds"),Integer)
+            End Get
+            Set
+                Me("adsbOnlineRefreshSeconds") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("2")>  _
+        Public Property adsbLocalRefreshSeconds() As Integer
+            Get
+                Return CType(Me("adsbLocalRefreshSeconds"),Integer)
+            End Get
+            Set
+                Me("adsbLocalRefreshSeconds") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property adsbRegion() As String
+            Get
+                Return CType(Me("adsbRegion"),String)
+            End Get
+            Set
+                Me("adsbRegion") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbStartAtStartup() As Boolean
+            Get
+                Return CType(Me("adsbStartAtStartup"),Boolean)
+            End Get
+            Set
+                Me("adsbStartAtStartup") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbNoticeAccepted() As Boolean
+            Get
+                Return CType(Me("adsbNoticeAccepted"),Boolean)
+            End Get
+            Set
+                Me("adsbNoticeAccepted") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbUseAltitudeLimit() As Boolean
+            Get
+                Return CType(Me("adsbUseAltitudeLimit"),Boolean)
+            End Get
+            Set
+                Me("adsbUseAltitudeLimit") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("12000")>  _
+        Public Property adsbMaxAltitudeFeet() As Integer
+            Get
+                Return CType(Me("adsbMaxAltitudeFeet"),Integer)
+            End Get
+            Set
+                Me("adsbMaxAltitudeFeet") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbUseSpeedLimit() As Boolean
+            Get
+                Return CType(Me("adsbUseSpeedLimit"),Boolean)
+            End Get
+            Set
+                Me("adsbUseSpeedLimit") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("250")>  _
+        Public Property adsbMaxSpeedKnots() As Integer
+            Get
+                Return CType(Me("adsbMaxSpeedKnots"),Integer)
+            End Get
+            Set
+                Me("adsbMaxSpeedKnots") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property adsbUseSquawkFilter() As Boolean
+            Get
+                Return CType(Me("adsbUseSquawkFilter"),Boolean)
+            End Get
+            Set
+                Me("adsbUseSquawkFilter") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("1255")>  _
+        Public Property adsbSquawkList() As String
+            Get
+                Return CType(Me("adsbSquawkList"),String)
+            End Get
+            Set
+                Me("adsbSquawkList") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property adsbIncludeCallsigns() As String
+            Get
+                Return CType(Me("adsbIncludeCallsigns"),String)
+            End Get
+            Set
+                Me("adsbIncludeCallsigns") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property adsbIncludeTypes() As String
+            Get
+                Return CType(Me("adsbIncludeTypes"),String)
+            End Get
+            Set
+                Me("adsbIncludeTypes") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property adsbIncludeOperators() As String
+            Get
+                Return CType(Me("adsbIncludeOperators"),String)
+            End Get
+            Set
+                Me("adsbIncludeOperators") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property adsbAlsoShowMapView() As Boolean
+            Get
+                Return CType(Me("adsbAlsoShowMapView"),Boolean)
+            End Get
+            Set
+                Me("adsbAlsoShowMapView") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property adsbAlertOnEmergency() As Boolean
+            Get
+                Return CType(Me("adsbAlertOnEmergency"),Boolean)
+            End Get
+            Set
+                Me("adsbAlertOnEmergency") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbHideOnGround() As Boolean
+            Get
+                Return CType(Me("adsbHideOnGround"),Boolean)
+            End Get
+            Set
+                Me("adsbHideOnGround") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("100")>  _
+        Public Property adsbMaxAircraft() As Integer
+            Get
+                Return CType(Me("adsbMaxAircraft"),Integer)
+            End Get
+            Set
+                Me("adsbMaxAircraft") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property adsbShowLegend() As Boolean
+            Get
+                Return CType(Me("adsbShowLegend"),Boolean)
+            End Get
+            Set
+                Me("adsbShowLegend") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("OrangeRed")>  _
+        Public Property adsbAreaLineColor() As Global.System.Drawing.Color
+            Get
+                Return CType(Me("adsbAreaLineColor"),Global.System.Drawing.Color)
+            End Get
+            Set
+                Me("adsbAreaLineColor") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("80")>  _
+        Public Property adsbAreaLineOpacity() As Integer
+            Get
+                Return CType(Me("adsbAreaLineOpacity"),Integer)
+            End Get
+            Set
+                Me("adsbAreaLineOpacity") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Orange")>  _
+        Public Property adsbAreaFillColor() As Global.System.Drawing.Color
+            Get
+                Return CType(Me("adsbAreaFillColor"),Global.System.Drawing.Color)
+            End Get
+            Set
+                Me("adsbAreaFillColor") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("15")>  _
+        Public Property adsbAreaFillOpacity() As Integer
+            Get
+                Return CType(Me("adsbAreaFillOpacity"),Integer)
+            End Get
+            Set
+                Me("adsbAreaFillOpacity") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("-32768, -32768")>  _
+        Public Property aircraftListWindowLocation() As Global.System.Drawing.Point
+            Get
+                Return CType(Me("aircraftListWindowLocation"),Global.System.Drawing.Point)
+            End Get
+            Set
+                Me("aircraftListWindowLocation") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0, 0")>  _
+        Public Property aircraftListWindowSize() As Global.System.Drawing.Size
+            Get
+                Return CType(Me("aircraftListWindowSize"),Global.System.Drawing.Size)
+            End Get
+            Set
+                Me("aircraftListWindowSize") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbAprsAllowed() As Boolean
+            Get
+                Return CType(Me("adsbAprsAllowed"),Boolean)
+            End Get
+            Set
+                Me("adsbAprsAllowed") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("2")>  _
+        Public Property adsbAprsIntervalMinutes() As Integer
+            Get
+                Return CType(Me("adsbAprsIntervalMinutes"),Integer)
+            End Get
+            Set
+                Me("adsbAprsIntervalMinutes") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbAprsChannelsChosen() As Boolean
+            Get
+                Return CType(Me("adsbAprsChannelsChosen"),Boolean)
+            End Get
+            Set
+                Me("adsbAprsChannelsChosen") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbAprsSendTnc1() As Boolean
+            Get
+                Return CType(Me("adsbAprsSendTnc1"),Boolean)
+            End Get
+            Set
+                Me("adsbAprsSendTnc1") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbAprsSendTnc2() As Boolean
+            Get
+                Return CType(Me("adsbAprsSendTnc2"),Boolean)
+            End Get
+            Set
+                Me("adsbAprsSendTnc2") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbAprsSendAprsIs() As Boolean
+            Get
+                Return CType(Me("adsbAprsSendAprsIs"),Boolean)
+            End Get
+            Set
+                Me("adsbAprsSendAprsIs") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property adsbAprsPath() As String
+            Get
+                Return CType(Me("adsbAprsPath"),String)
+            End Get
+            Set
+                Me("adsbAprsPath") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property adsbAprsNoticeAccepted() As Boolean
+            Get
+                Return CType(Me("adsbAprsNoticeAccepted"),Boolean)
+            End Get
+            Set
+                Me("adsbAprsNoticeAccepted") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property issShowFootprint() As Boolean
+            Get
+                Return CType(Me("issShowFootprint"),Boolean)
+            End Get
+            Set
+                Me("issShowFootprint") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("32, 190, 70")>  _
+        Public Property issFootprintColor() As Global.System.Drawing.Color
+            Get
+                Return CType(Me("issFootprintColor"),Global.System.Drawing.Color)
+            End Get
+            Set
+                Me("issFootprintColor") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0.12")>  _
+        Public Property issFootprintFillOpacity() As Single
+            Get
+                Return CType(Me("issFootprintFillOpacity"),Single)
+            End Get
+            Set
+                Me("issFootprintFillOpacity") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0.8")>  _
+        Public Property issFootprintBorderOpacity() As Single
+            Get
+                Return CType(Me("issFootprintBorderOpacity"),Single)
+            End Get
+            Set
+                Me("issFootprintBorderOpacity") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("2")>  _
+        Public Property issFootprintLineWidth() As Single
+            Get
+                Return CType(Me("issFootprintLineWidth"),Single)
+            End Get
+            Set
+                Me("issFootprintLineWidth") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property issShowLabel() As Boolean
+            Get
+                Return CType(Me("issShowLabel"),Boolean)
+            End Get
+            Set
+                Me("issShowLabel") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property issShowTrack() As Boolean
+            Get
+                Return CType(Me("issShowTrack"),Boolean)
+            End Get
+            Set
+                Me("issShowTrack") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("45")>  _
+        Public Property issTrackMinutesBehind() As Integer
+            Get
+                Return CType(Me("issTrackMinutesBehind"),Integer)
+            End Get
+            Set
+                Me("issTrackMinutesBehind") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("90")>  _
+        Public Property issTrackMinutesAhead() As Integer
+            Get
+                Return CType(Me("issTrackMinutesAhead"),Integer)
+            End Get
+            Set
+                Me("issTrackMinutesAhead") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("2")>  _
+        Public Property issRefreshSeconds() As Integer
+            Get
+                Return CType(Me("issRefreshSeconds"),Integer)
+            End Get
+            Set
+                Me("issRefreshSeconds") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property issNotifyInRange() As Boolean
+            Get
+                Return CType(Me("issNotifyInRange"),Boolean)
+            End Get
+            Set
+                Me("issNotifyInRange") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property issAlertOnDigipeat() As Boolean
+            Get
+                Return CType(Me("issAlertOnDigipeat"),Boolean)
+            End Get
+            Set
+                Me("issAlertOnDigipeat") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property issStartAtStartup() As Boolean
+            Get
+                Return CType(Me("issStartAtStartup"),Boolean)
+            End Get
+            Set
+                Me("issStartAtStartup") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property satSelectedIds() As String
+            Get
+                Return CType(Me("satSelectedIds"),String)
+            End Get
+            Set
+                Me("satSelectedIds") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property satShowFootprints() As Boolean
+            Get
+                Return CType(Me("satShowFootprints"),Boolean)
+            End Get
+            Set
+                Me("satShowFootprints") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property satShowTracks() As Boolean
+            Get
+                Return CType(Me("satShowTracks"),Boolean)
+            End Get
+            Set
+                Me("satShowTracks") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxStationEnabled() As Boolean
+            Get
+                Return CType(Me("wxStationEnabled"),Boolean)
+            End Get
+            Set
+                Me("wxStationEnabled") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property wxStationFilePath() As String
+            Get
+                Return CType(Me("wxStationFilePath"),String)
+            End Get
+            Set
+                Me("wxStationFilePath") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("15")>  _
+        Public Property wxStationStaleMinutes() As Integer
+            Get
+                Return CType(Me("wxStationStaleMinutes"),Integer)
+            End Get
+            Set
+                Me("wxStationStaleMinutes") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("30")>  _
+        Public Property wxStationKeepDays() As Integer
+            Get
+                Return CType(Me("wxStationKeepDays"),Integer)
+            End Get
+            Set
+                Me("wxStationKeepDays") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property wxStationShowOnMap() As Boolean
+            Get
+                Return CType(Me("wxStationShowOnMap"),Boolean)
+            End Get
+            Set
+                Me("wxStationShowOnMap") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxStationSeparate() As Boolean
+            Get
+                Return CType(Me("wxStationSeparate"),Boolean)
+            End Get
+            Set
+                Me("wxStationSeparate") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property wxStationCallsign() As String
+            Get
+                Return CType(Me("wxStationCallsign"),String)
+            End Get
+            Set
+                Me("wxStationCallsign") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property wxStationSymbolOverlay() As String
+            Get
+                Return CType(Me("wxStationSymbolOverlay"),String)
+            End Get
+            Set
+                Me("wxStationSymbolOverlay") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0")>  _
+        Public Property wxStationLatitude() As Double
+            Get
+                Return CType(Me("wxStationLatitude"),Double)
+            End Get
+            Set
+                Me("wxStationLatitude") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0")>  _
+        Public Property wxStationLongitude() As Double
+            Get
+                Return CType(Me("wxStationLongitude"),Double)
+            End Get
+            Set
+                Me("wxStationLongitude") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxStationSend() As Boolean
+            Get
+                Return CType(Me("wxStationSend"),Boolean)
+            End Get
+            Set
+                Me("wxStationSend") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxStationSendAprsIs() As Boolean
+            Get
+                Return CType(Me("wxStationSendAprsIs"),Boolean)
+            End Get
+            Set
+                Me("wxStationSendAprsIs") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxStationSendTnc1() As Boolean
+            Get
+                Return CType(Me("wxStationSendTnc1"),Boolean)
+            End Get
+            Set
+                Me("wxStationSendTnc1") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxStationSendTnc2() As Boolean
+            Get
+                Return CType(Me("wxStationSendTnc2"),Boolean)
+            End Get
+            Set
+                Me("wxStationSendTnc2") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("10")>  _
+        Public Property wxStationSendMinutes() As Integer
+            Get
+                Return CType(Me("wxStationSendMinutes"),Integer)
+            End Get
+            Set
+                Me("wxStationSendMinutes") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property wxStationSendComment() As String
+            Get
+                Return CType(Me("wxStationSendComment"),String)
+            End Get
+            Set
+                Me("wxStationSendComment") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property wxDashboardWindowVisible() As Boolean
+            Get
+                Return CType(Me("wxDashboardWindowVisible"),Boolean)
+            End Get
+            Set
+                Me("wxDashboardWindowVisible") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("-32768, -32768")>  _
+        Public Property wxDashboardWindowLocation() As Global.System.Drawing.Point
+            Get
+                Return CType(Me("wxDashboardWindowLocation"),Global.System.Drawing.Point)
+            End Get
+            Set
+                Me("wxDashboardWindowLocation") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0, 0")>  _
+        Public Property wxDashboardWindowSize() As Global.System.Drawing.Size
+            Get
+                Return CType(Me("wxDashboardWindowSize"),Global.System.Drawing.Size)
+            End Get
+            Set
+                Me("wxDashboardWindowSize") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0")>  _
+        Public Property wxDashboardRange() As Integer
+            Get
+                Return CType(Me("wxDashboardRange"),Integer)
+            End Get
+            Set
+                Me("wxDashboardRange") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property dataFolderOverride() As String
+            Get
+                Return CType(Me("dataFolderOverride"),String)
+            End Get
+            Set
+                Me("dataFolderOverride") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property dataFolderMigrateFrom() As String
+            Get
+                Return CType(Me("dataFolderMigrateFrom"),String)
+            End Get
+            Set
+                Me("dataFolderMigrateFrom") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property tileCacheFolderOverride() As String
+            Get
+                Return CType(Me("tileCacheFolderOverride"),String)
+            End Get
+            Set
+                Me("tileCacheFolderOverride") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property tileCacheCopyFrom() As String
+            Get
+                Return CType(Me("tileCacheCopyFrom"),String)
+            End Get
+            Set
+                Me("tileCacheCopyFrom") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("100")>  _
+        Public Property mapTileStrengthPercent() As Integer
+            Get
+                Return CType(Me("mapTileStrengthPercent"),Integer)
+            End Get
+            Set
+                Me("mapTileStrengthPercent") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("100")>  _
+        Public Property mapTileSaturationPercent() As Integer
+            Get
+                Return CType(Me("mapTileSaturationPercent"),Integer)
+            End Get
+            Set
+                Me("mapTileSaturationPercent") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property ansrvrEnabled() As Boolean
+            Get
+                Return CType(Me("ansrvrEnabled"),Boolean)
+            End Get
+            Set
+                Me("ansrvrEnabled") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property ansrvrGroupAutoPopUp() As Boolean
+            Get
+                Return CType(Me("ansrvrGroupAutoPopUp"),Boolean)
+            End Get
+            Set
+                Me("ansrvrGroupAutoPopUp") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property ansrvrGroupsWindowVisible() As Boolean
+            Get
+                Return CType(Me("ansrvrGroupsWindowVisible"),Boolean)
+            End Get
+            Set
+                Me("ansrvrGroupsWindowVisible") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property messageThreadAutoPopUp() As Boolean
+            Get
+                Return CType(Me("messageThreadAutoPopUp"),Boolean)
+            End Get
+            Set
+                Me("messageThreadAutoPopUp") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("-32768, -32768")>  _
+        Public Property blocklistWindowLocation() As Global.System.Drawing.Point
+            Get
+                Return CType(Me("blocklistWindowLocation"),Global.System.Drawing.Point)
+            End Get
+            Set
+                Me("blocklistWindowLocation") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0, 0")>  _
+        Public Property blocklistWindowSize() As Global.System.Drawing.Size
+            Get
+                Return CType(Me("blocklistWindowSize"),Global.System.Drawing.Size)
+            End Get
+            Set
+                Me("blocklistWindowSize") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property importReloadAtStart() As Boolean
+            Get
+                Return CType(Me("importReloadAtStart"),Boolean)
+            End Get
+            Set
+                Me("importReloadAtStart") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
+        Public Property disconnectMessage() As String
+            Get
+                Return CType(Me("disconnectMessage"),String)
+            End Get
+            Set
+                Me("disconnectMessage") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

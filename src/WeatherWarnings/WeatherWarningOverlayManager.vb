@@ -2011,6 +2011,14 @@ Namespace WeatherWarnings
             If _isEnabled Then StartRefreshWorker()
         End Sub
 
+        ''' <summary>
+        ''' The debounced repaint armed by ScheduleRepaint; a tick that arrives after Dispose is
+        ''' ignored.
+        ''' </summary>
+        Private Sub OnRepaintTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
+            If Not _isDisposed Then SafeRefresh()
+        End Sub
+
 #End Region
 
 #Region " UI Helpers "

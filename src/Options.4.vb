@@ -261,14 +261,111 @@ Partial Public Class Options
         End If
     End Function
 
+    ''' <summary>
+    ''' A real call sign is needed before the dialog can be left, as with Cancel. It may carry an
+    ''' SSID of one or two letters or digits, which ParseCallsign checks.
+    ''' </summary>
+    Private Function ValidateCallsign() As Boolean
+        If IsPlaceholderCallsign() OrElse Not ParseCallsign(CallsignTextbox.Text, String.Empty, String.Empty, False) Then
+            Return ShowPageProblem(TabPage1, CallsignTextbox, "Please enter your call sign, for example W1AW or W1AW-9.", "Call Sign")
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Runs the checks of the panels on the APRS, APRS-IS and ADS-B pages, in page order.
+    ''' </summary>
+    Private Function ValidatePanels() As Boolean
+        ' Each panel fills these two by reference when it finds a problem.
+        Dim errorMessage As String = String.Empty
+        Dim offendingControl As Control = Nothing
+
+        If Not _localWeatherPanel.ValidateSettings(errorMessage, offendingControl) OrElse
+           Not _weatherTransmitPanel.ValidateSettings(errorMessage, offendingControl) Then
+            Return ShowPageProblem(TabPage1, offendingControl, errorMessage, "Local Weather Station")
+        End If
+        If Not AprsIsBeaconPanel.ValidateInput("APRS-IS", errorMessage, offendingControl) Then
+            Return ShowPageProblem(TabPage6, offendingControl, errorMessage, "APRS-IS Settings")
+        End If
+        If Not IGateTncGrid.TryValidate(errorMessage, offendingControl) Then
+            Return ShowPageProblem(TabPage6, offendingControl, errorMessage, "iGate Settings")
+        End If
+        ' An iGate logs in to APRS-IS with the passcode, and without one the server takes nothing
+        ' from it.
+        Dim passcode As String = TextBox10.Text.Trim()
+        If IGateTncGrid.IsAnyIGateTicked AndAlso (passcode = String.Empty OrElse passcode = "-1") Then
+            Return ShowPageProblem(TabPage6, TextBox10, "An iGate needs your APRS-IS passcode. Please enter it, or untick the iGate boxes.", "iGate Settings")
+        End If
+        If Not AdsbPanel.ValidateSettings(errorMessage, offendingControl) Then
+            Return ShowPageProblem(TabPage9, offendingControl, errorMessage, "ADS-B Settings")
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Shows a problem found on a page: the page is selected before Focus, because a control on a
+    ''' hidden page cannot take focus. Always returns False, for the caller to pass on.
+    ''' </summary>
+    Private Function ShowPageProblem(page As TabPage, offendingControl As Control, message As String, caption As String) As Boolean
+        TabControl1.SelectedTab = page
+        If offendingControl IsNot Nothing Then
+            offendingControl.Focus()
+        End If
+        MsgBox(message, MsgBoxStyle.Critical, caption)
+        Return False
+    End Function
+
 #End Region
 
 #Region "Event Handlers"
 
     ''' <summary>
+    ''' Checks every page, then saves every page to the settings, applies what can change while
+    ''' PinPoint runs and closes with OK. The first problem found keeps the dialog open on its page,
+    ''' and nothing is saved then.
+    ''' </summary>
+    Private Sub OptionsOKButton_Click(sender As Object, e As EventArgs) Handles OptionsOKButton.Click
+        ' The checks that only report come first; the ones that ask Yes or No come last, so a
+        ' "Save anyway?" is never followed by a plain error.
+        If Not ValidateCallsign() Then Return
+        If Not ValidateTncPanel(Tnc1SettingsPanel, TabPage2) Then Return
+        If Not ValidateTncPanel(Tnc2SettingsPanel, TabPage8) Then Return
+        If Not ValidateTncConflicts() Then Return
+        If Not ValidateNumberFields() Then Return
+        If Not ValidatePanels() Then Return
+        If Not ConfirmGpsPortConflict() Then Return
+        If Not ConfirmBeaconOnBothTncs() Then Return
+        If Not ConfirmTncsThatWillNotConnect() Then Return
+
+        ' The GPS commands and the weather station settings are read before saving, so the
+        ' appliers can tell what changed.
+        Dim gpsCommandsBefore As Dictionary(Of Integer, String) = Main.CaptureTncGpsCommands()
+        Dim weatherSettingsBefore As String = LocalWeatherSettingsPanel.GetSavedSettingsSignature()
+        Dim wasEmergencyAlertOn As Boolean = My.Settings.alertOnMicEEmergency
+        Dim wasAnsrvrEnabled As Boolean = My.Settings.ansrvrEnabled
+
+        SaveOptions()
+        My.Settings.Save()
+
+        Main.RefreshTncConfiguration()
+        Main.UpdateGpsPassthroughStatus()
+        Main.ReconnectTncsForGpsChange(gpsCommandsBefore)
+        Main.RefreshBeaconSchedules()
+        If wasEmergencyAlertOn <> My.Settings.alertOnMicEEmergency Then Main.ApplyEmergencyAlertSetting()
+        If wasAnsrvrEnabled <> My.Settings.ansrvrEnabled Then Main.ApplyAnsrvrEnabledSetting()
+        If weatherSettingsBefore <> LocalWeatherSettingsPanel.GetSavedSettingsSignature() Then Main.ApplyLocalWeatherSettings()
+        Main.ApplyAdsbSettings()
+        Main.ApplyIssSettings()
+        Main.ApplyMapTileAppearance()
+
+        Me.DialogResult = DialogResult.OK
+        Me.Close()
+    End Sub
+
+    ''' <summary>
     ''' Setting DialogResult before closing makes ShowDialog report Cancel to the caller.
     ''' </summary>
-    Private Sub OptionsCancelButton_Click(sender As Object, e As EventArgs)
+    Private Sub OptionsCancelButton_Click(sender As Object, e As EventArgs) Handles OptionsCancelButton.Click
         ' Set the dialog result, then close.
         Me.DialogResult = DialogResult.Cancel
         Me.Close()

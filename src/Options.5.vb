@@ -304,7 +304,7 @@ Partial Public Class Options
             .ToArray()
 
         Dim siteIdx As Integer = 0
-        For Each site In sortedRadarSites
+        For Each site As RadarSiteInfo In sortedRadarSites
             ComboBox23.Items.Add(site)
             If TypeOf ComboBox23.Items(siteIdx) Is RadarSiteInfo AndAlso
                String.Equals(site.Icao, savedRadarSite, StringComparison.OrdinalIgnoreCase) Then
@@ -347,6 +347,190 @@ Partial Public Class Options
         ' Raised last, so handlers can tell user changes from the values being loaded above.
         _optionsLoaded = True
     End Sub
+
+#End Region
+
+#Region "Options Save"
+
+    ''' <summary>
+    ''' Writes every page back to the settings, the inverse of Options_Load. The pages have been
+    ''' checked by then, so the number fields parse. Values are converted back to the stored units
+    ''' with the same Main._metric the dialog was loaded with. My.Settings.Save is left to the caller.
+    ''' </summary>
+    Private Sub SaveOptions()
+        'General Tab
+        ' The box shows zeros as Ø, so they are turned back into zeros.
+        My.MySettings.Default.aprsMyCallsign = CallsignTextbox.Text.Trim().Replace("Ø", "0").ToUpperInvariant()
+        My.MySettings.Default.aprsMyPositionText = CommentTextbox.Text
+        My.MySettings.Default.aprsMySymbol = symbolTable & symbolID
+        My.MySettings.Default.alertOnMicEEmergency = MicEEmergencyAlertCheckBox.Checked
+        TncSettings.AprsIsBeaconEnabled = AprsIsBeaconPanel.IsBeaconChecked
+        Dim intervalSeconds, distanceMiles, headingChangeDegrees As Integer
+        If AprsIsBeaconPanel.TryGetValues(intervalSeconds, distanceMiles, headingChangeDegrees) Then
+            TncSettings.AprsIsBeaconIntervalSeconds = intervalSeconds
+            TncSettings.AprsIsBeaconDistanceMiles = distanceMiles
+            TncSettings.AprsIsBeaconHeadingChangeDegrees = headingChangeDegrees
+        End If
+        TncSettings.AprsIsBeaconIncludesAltitude = AprsIsBeaconPanel.IncludesAltitude
+        TncSettings.AprsIsBeaconIncludesCourseSpeed = AprsIsBeaconPanel.IncludesCourseSpeed
+        TncSettings.AprsIsSendObjects = AprsIsBeaconPanel.IsSendObjectsChecked
+        _localWeatherPanel.SaveSettings()
+        _weatherTransmitPanel.SaveSettings()
+
+        'GPS Tab
+        ' Passthrough is on when a usable TNC is the source; its number is kept otherwise.
+        Dim gpsTncNumber As Integer = GetSelectedGpsSourceTncNumber()
+        My.MySettings.Default.gpsPassthrough = gpsTncNumber > 0
+        If gpsTncNumber > 0 Then My.MySettings.Default.gpsPassthroughTncNumber = gpsTncNumber
+        If ComboBox9.SelectedItem IsNot Nothing Then My.MySettings.Default.gpsBaudrate = CInt(ComboBox9.SelectedItem)
+        Dim gpsPort As String = GetPortNameFromEntry(ComboBox12.SelectedItem)
+        If gpsPort <> "" Then My.MySettings.Default.gpsComport = gpsPort
+        If ComboBox20.SelectedItem IsNot Nothing Then My.MySettings.Default.gpsFlowControl = ComboBox20.SelectedItem.ToString()
+        My.MySettings.Default.gpsConnectAtStartup = GPSAutoStartCheckbox.Checked
+        My.MySettings.Default.mapDefaultPositionLatitude = ReadNumber(LatD)
+        My.MySettings.Default.mapDefaultPositionLongitude = ReadNumber(LonD)
+        ' Altitude is stored in feet; in metric mode the box holds metres.
+        My.MySettings.Default.mapDefaultPositionAltitude = If(Main._metric, ReadNumber(Altitude) / convertFeetToMeters(1), ReadNumber(Altitude))
+        If ComboBox16.SelectedIndex >= 0 Then My.MySettings.Default.gpsDisplayFormat = ComboBox16.SelectedIndex
+
+        'TNC settings
+        Tnc1SettingsPanel.SaveSettings()
+        Tnc2SettingsPanel.SaveSettings()
+
+        'Map Tab
+        ' Mouse-over (0) or always (2); a stored 1 or 3 stays while "always" is kept.
+        If RadioButton3.Checked Then
+            My.MySettings.Default.mapToolTipMode = 0
+        ElseIf RadioButton4.Checked AndAlso My.MySettings.Default.mapToolTipMode = 0 Then
+            My.MySettings.Default.mapToolTipMode = 2
+        End If
+        My.MySettings.Default.mapIconSizeInPixels = CInt(ReadNumber(TextBox12))
+        If MapProviderComboBox.SelectedItem IsNot Nothing Then My.MySettings.Default.mapProvider = MapProviderComboBox.SelectedItem.ToString()
+        My.MySettings.Default.trackAllStations = CheckBox18.Checked
+        My.MySettings.Default.importReloadAtStart = ImportReloadCheckBox.Checked
+        My.MySettings.Default.mapGPXTrackColor = Button2.BackColor
+        My.MySettings.Default.mapTooltipFontColor = Button4.BackColor
+        If ComboBox31.SelectedItem IsNot Nothing Then My.MySettings.Default.mapTooltipFontSize = CSng(ComboBox31.SelectedItem)
+        My.MySettings.Default.mapTooltipBackgroundColor = Button7.BackColor
+        My.MySettings.Default.mapTooltipBorderColor = Button9.BackColor
+        My.MySettings.Default.mapTooltipOpacity = CInt(ReadNumber(TextBox23))
+        My.MySettings.Default.mapGPXTrackOpacity = CInt(ReadNumber(TextBox5))
+        My.MySettings.Default.mapFillInOpacity = CInt(ReadNumber(TextBox24)).ToString()
+        My.MySettings.Default.mapShowMyPosition = myPositionCheckBox.Checked
+        My.MySettings.Default.mapGPXTrackWidth = CInt(ReadNumber(TextBox7))
+        My.MySettings.Default.mapCenterOnReports = CheckBox4.Checked
+        My.MySettings.Default.mapCenterOnMyPosition = CheckBox14.Checked
+        My.MySettings.Default.mapDoubleClickZooms = CheckBox5.Checked
+        My.MySettings.Default.mapTrackOpacity = CInt(ReadNumber(TextBox9))
+        My.MySettings.Default.mapTrackWidth = CInt(ReadNumber(TextBox8))
+        If ComboBox10.SelectedItem IsNot Nothing Then My.MySettings.Default.mapTrackPointsMax = CInt(ComboBox10.SelectedItem)
+        My.MySettings.Default.mapShowCrosshair = CheckBox11.Checked
+        My.MySettings.Default.mapShiftRequiredForClickOnMap = CheckBox13.Checked
+        My.MySettings.Default.mapOnlyShowDirectStations = CheckBox21.Checked
+        My.MySettings.Default.mapStadiaMapsAPIKey = StadiaAPIKeyTextbox.Text.Trim()
+        My.MySettings.Default.mapOpenAipApiKey = OpenAipAPIKeyTextbox.Text.Trim()
+        My.MySettings.Default.mapCartoApiKey = CartoAPIKeyTextBox.Text.Trim()
+        SaveMapAppearance()
+        SaveFolderChoices()
+
+        'APRS Internet Server
+        My.MySettings.Default.aprsISdefaultServer = ComboBox19.Text.Trim()
+        My.MySettings.Default.aprsISiGatePassword = TextBox10.Text.Trim()
+        ' Range is stored in miles; in metric mode the box holds kilometres.
+        Dim range As Double = ReadNumber(TextBox15)
+        My.MySettings.Default.aprsISrange = CInt(If(Main._metric, convertKilometersToMiles(range), range))
+        My.MySettings.Default.aprsISUDPport = TextBox14.Text.Trim()
+        My.MySettings.Default.dupeCheckInSeconds = CLng(ReadNumber(TextBox20))
+        My.MySettings.Default.aprsIScustomFilter = TextBox13.Text.Trim()
+        My.MySettings.Default.aprsISuseCustomFilter = RadioButton7.Checked
+        My.MySettings.Default.aprsISconnectAtStartup = APRSISAutoStartCheckbox.Checked
+
+        'iGate Tab
+        My.MySettings.Default.aprsISTxIGateHeardWindowMinutes = CInt(ReadNumber(TxIGateHeardWindowTextBox))
+        My.MySettings.Default.aprsISTxIGateCourtesyPosCount = CInt(ReadNumber(TxIGateCourtesyPosTextBox))
+        IGateTncGrid.SaveSettings()
+
+        'Message Tab
+        My.MySettings.Default.messageAutoAnswerEnabled = CheckBox31.Checked
+        If ComboBox17.SelectedItem IsNot Nothing Then My.MySettings.Default.messageAutoAnswer = ComboBox17.SelectedItem.ToString()
+        My.MySettings.Default.messageAutoAnswerMessage = TextBox18.Text
+        My.MySettings.Default.keepTopMostWindows = CheckBox15.Checked
+        My.MySettings.Default.aprsCleanupEnabled = CheckBox3.Checked
+        My.MySettings.Default.aprsCleanupInMinutes = CInt(ReadNumber(TextBox17))
+
+        'Other Tab
+        My.MySettings.Default.expandTreenodeOnStationClick = CheckBox9.Checked
+        My.MySettings.Default.useMetricOverride = CheckBox16.Checked
+        My.MySettings.Default.messagingWindowLayout = If(ThreadLayoutRadioButton.Checked, Main.MessagingLayoutThread, Main.MessagingLayoutSingle)
+        My.MySettings.Default.messageThreadAutoPopUp = ThreadAutoPopUpCheckBox.Checked
+        My.MySettings.Default.ansrvrGroupAutoPopUp = AnsrvrGroupAutoPopUpCheckBox.Checked
+        My.MySettings.Default.ansrvrEnabled = AnsrvrEnabledCheckBox.Checked
+        My.MySettings.Default.checkForUpdatesAtStartup = CheckBox17.Checked
+        My.MySettings.Default.debugOn = CheckBox20.Checked
+        My.MySettings.Default.toCallOverride = TextBox22.Text.Trim()
+        My.MySettings.Default.toCallOverrideEnabled = CheckBox23.Checked
+
+        AdsbPanel.SaveSettings()
+        IssPanel.SaveSettings()
+
+        'Weather Tab
+        My.MySettings.Default.wxNexRadOpacity = ReadPercent(ComboBox21, My.MySettings.Default.wxNexRadOpacity)
+        If ComboBox22.SelectedItem IsNot Nothing Then My.MySettings.Default.wxNexRadProduct = ComboBox22.SelectedItem.ToString()
+        ' Any source other than "NWS" is read as Iowa Mesonet.
+        My.MySettings.Default.wxNexRadSource = If(RadioButton10.Checked, "NWS", "Iowa_Mesonet")
+        If RadioButton13.Checked Then
+            My.MySettings.Default.wxNexRadMode = "CLOSEST"
+        ElseIf RadioButton11.Checked Then
+            My.MySettings.Default.wxNexRadMode = "SINGLE"
+        ElseIf RadioButton12.Checked Then
+            My.MySettings.Default.wxNexRadMode = "CONUS"
+        End If
+        Dim radarSite As RadarSiteInfo = TryCast(ComboBox23.SelectedItem, RadarSiteInfo)
+        If radarSite IsNot Nothing Then My.MySettings.Default.wxNexRadSite = radarSite.Icao
+        My.MySettings.Default.wxNexRadShowLegend = CheckBox24.Checked
+        If ComboBox14.SelectedItem IsNot Nothing Then My.MySettings.Default.wxAnimationFrames = CInt(ComboBox14.SelectedItem)
+        My.MySettings.Default.wxAnimationInterval = TrackBarAnimInterval.Value
+        My.MySettings.Default.wxNexRadStartAtStartup = NexRadAtStartupCheckBox.Checked
+
+        My.MySettings.Default.wxWarningOutlineOpacity = ReadPercent(ComboBox25, My.MySettings.Default.wxWarningOutlineOpacity)
+        If ComboBox26.SelectedItem IsNot Nothing Then My.MySettings.Default.wxWarningOutlineWidth = CSng(ComboBox26.SelectedItem)
+        My.MySettings.Default.wxWarningFillInOpacity = ReadPercent(ComboBox27, My.MySettings.Default.wxWarningFillInOpacity)
+        My.MySettings.Default.wxWarningShowWarnings = CheckBox32.Checked
+        My.MySettings.Default.wxWarningShowWatches = CheckBox27.Checked
+        My.MySettings.Default.wxWarningShowAdvisories = CheckBox28.Checked
+        My.MySettings.Default.wxWarningShowRedFlag = CheckBox29.Checked
+        My.MySettings.Default.wxWarningShowOther = CheckBox30.Checked
+        My.MySettings.Default.wxWarningAlertInsideWarning = CheckBox26.Checked
+        ' This setting is a String; it holds "True" or "False".
+        My.MySettings.Default.wxWarningShowLabels = CheckBox25.Checked.ToString()
+        My.MySettings.Default.wxWarningsShowList = CheckBox39.Checked
+        My.MySettings.Default.wxWarningsStartAtStartup = WeatherAlertsAtStartupCheckBox.Checked
+
+        My.MySettings.Default.fireOutlineOpacity = ReadPercent(ComboBox30, My.MySettings.Default.fireOutlineOpacity)
+        If ComboBox29.SelectedItem IsNot Nothing Then My.MySettings.Default.fireOutlineWidth = CSng(ComboBox29.SelectedItem)
+        My.MySettings.Default.fireFillInOpacity = ReadPercent(ComboBox28, My.MySettings.Default.fireFillInOpacity)
+        My.MySettings.Default.fireShowWildfires = CheckBox33.Checked
+        My.MySettings.Default.fireShowPrescribed = CheckBox34.Checked
+        My.MySettings.Default.fireShowLabels = CheckBox35.Checked
+        My.MySettings.Default.fireShowActiveFiresOnly = CheckBox36.Checked
+        My.MySettings.Default.fireStartAtStartup = WildfireAtStartupCheckBox.Checked
+    End Sub
+
+    ''' <summary>
+    ''' Reads a number field the way ValidateNumberField accepts it, in the user's own format.
+    ''' </summary>
+    Private Shared Function ReadNumber(field As TextBox) As Double
+        Return Double.Parse(field.Text.Trim(), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.CurrentCulture)
+    End Function
+
+    ''' <summary>
+    ''' Turns an opacity item such as "35%" back into the fraction 0.35. With nothing chosen,
+    ''' for example when the stored value matched no item, the stored fraction is kept.
+    ''' </summary>
+    Private Shared Function ReadPercent(box As ComboBox, storedFraction As Double) As Double
+        If box.SelectedItem Is Nothing Then Return storedFraction
+        Return CInt(box.SelectedItem.ToString().TrimEnd("%"c)) / 100.0
+    End Function
 
 #End Region
 
@@ -448,11 +632,6 @@ Partial Public Class Options
     Private Sub TncPanel_SettingsChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Tnc1SettingsPanel.TncTypeChanged, Tnc1SettingsPanel.BeaconSettingsChanged, Tnc2SettingsPanel.TncTypeChanged, Tnc2SettingsPanel.BeaconSettingsChanged
         UpdateGpsSourceChoices()
         UpdateIGateGrid()
-    End Sub
-
-    Private Sub OptionsCancelButton_Click_1(ByVal sender As Object, ByVal e As EventArgs) Handles OptionsCancelButton.Click
-        Me.DialogResult = DialogResult.Cancel
-        Me.Close()
     End Sub
 
     ''' <summary>

@@ -414,19 +414,24 @@ Partial Public Class Main
     ''' Every line from the server goes to the comm monitor. A line that starts with "#" is a server
     ''' comment and goes to processAPRSISserverResponse; any other line is parsed as a packet with
     ''' the APRS-IS source. Any exception is passed to ReportPacketProcessingFailure, so one bad
-    ''' line never stops the lines that follow.
+    ''' line never stops the lines that follow. rawLineByteExact is the same line with one character
+    ''' per received byte; it is kept in _currentAprsIsRawLine while the packet is processed, so the
+    ''' TX iGate can forward the bytes unchanged.
     ''' </summary>
-    Public Sub processAPRSISDataWorker(ByVal message As String)
+    Public Sub processAPRSISDataWorker(ByVal message As String, ByVal rawLineByteExact As String)
 
         Try
 
             If message.Trim <> "" Then
 
+                ' Every line, keepalives included, shows the watchdog that the link is alive.
+                _aprsisLastReceived = Now
                 CommMonitor.Write(AprsIsCommMonitorPrefix & message, CommMonitor.CommType.APRSread)
 
                 ' The Trim check above ensures the line has at least one character, so
                 ' Substring(0, 1) can't fail here.
                 If message.Substring(0, 1) <> "#" Then
+                    _currentAprsIsRawLine = rawLineByteExact
                     processAPRSSentence(message, dataSource.APRSIS, 0)
                 Else
                     ' Response from the server
@@ -437,6 +442,8 @@ Partial Public Class Main
 
         Catch ex As Exception
             ReportPacketProcessingFailure("processAPRSISDataWorker", message, ex)
+        Finally
+            _currentAprsIsRawLine = Nothing
         End Try
 
     End Sub

@@ -266,4 +266,78 @@ Partial Public Class Main
         Log("processGPSSentence: ignored a GPS position that is not a valid coordinate: " & sentence.TrimEnd)
         Return False
     End Function
+
+    ' Time of the last GPS fix taken, and the satellites of the GSV sentences read so far.
+    Private _lastGpsFixUtc As DateTime = DateTime.MinValue
+    Private _gpsSatellites As List(Of SatInfo)
+
+    ''' <summary>
+    ''' Reads one NMEA sentence from the GPS or the TNC's GPS passthrough: $xxRMC gives position, speed
+    ''' and course, $xxGGA position and altitude, $xxGSV the satellites for the GPS window. A sentence
+    ''' with a wrong checksum or without a valid fix changes nothing.
+    ''' </summary>
+    Public Sub processGPSSentence(ByVal sentence As String)
+        Dim text As String = sentence.Trim()
+        Dim checksumAt As Integer = text.LastIndexOf("*"c)
+        If checksumAt > 0 Then
+            Dim checksum As Integer = 0
+            For Each character As Char In text.Substring(1, checksumAt - 1)
+                checksum = checksum Xor AscW(character)
+            Next
+            If Not String.Equals(text.Substring(checksumAt + 1), checksum.ToString("X2"), StringComparison.OrdinalIgnoreCase) Then
+                Log("processGPSSentence: checksum error, ignored: " & text)
+                Return
+            End If
+            text = text.Substring(0, checksumAt)
+        End If
+        Dim fields As String() = text.Split(","c)
+        If fields(0).Length <> 6 Then Return
+        Dim latitude, longitude, value As Double
+        Select Case fields(0).Substring(3)
+            Case "RMC"
+                ' Status "A" is a valid fix, "V" a receiver warning. Speed is in knots.
+                If fields.Length < 9 OrElse fields(2) <> "A" OrElse Not TryReadGpsPosition(fields(3), fields(4), fields(5), fields(6), latitude, longitude, sentence) Then Return
+                ApplyGpsFix(latitude, longitude, _myAltitude, If(TryParseWeatherNumber(fields(7), value), value * KnotsToMph, 0), If(TryParseWeatherNumber(fields(8), value), value, -1))
+            Case "GGA"
+                ' Fix quality 0 is no fix. The altitude is in metres.
+                If fields.Length < 10 OrElse fields(6) = "" OrElse fields(6) = "0" OrElse Not TryReadGpsPosition(fields(2), fields(3), fields(4), fields(5), latitude, longitude, sentence) Then Return
+                ApplyGpsFix(latitude, longitude, If(TryParseWeatherNumber(fields(9), value), value * FeetPerMetre, _myAltitude), -1, -1)
+            Case "GSV"
+                ' Sentence n of total, then four fields (PRN, elevation, azimuth, SNR) per satellite.
+                If fields.Length < 4 Then Return
+                If fields(2) = "1" OrElse _gpsSatellites Is Nothing Then _gpsSatellites = New List(Of SatInfo)
+                For index As Integer = 4 To fields.Length - 4 Step 4
+                    _gpsSatellites.Add(New SatInfo With {.PrnId = CInt(Val(fields(index))), .Elevation = CInt(Val(fields(index + 1))), .Azimuth = CInt(Val(fields(index + 2))), .Snr = CInt(Val(fields(index + 3)))})
+                Next
+                If fields(2) = fields(1) Then GPSData.UpdateSatellites(_gpsSatellites)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Takes a GPS fix as my position. A fix that would mean moving faster than gpsRateLimitMaxSpeedKmh
+    ''' since the last one is a glitch and is dropped. Below gpsMinimumSpeedMilesPerHour I stand still:
+    ''' speed 0, heading kept. A move shorter than gpsMinimumDistanceMiles is jitter and leaves the
+    ''' position and the map alone. speedMph and course are -1 when the sentence has none.
+    ''' </summary>
+    Private Sub ApplyGpsFix(latitude As Double, longitude As Double, altitudeFeet As Double, speedMph As Double, course As Double)
+        Dim movedKm As Double = ComputeGreatCircleDistanceKm(_myLatitude, _myLongitude, latitude, longitude)
+        If _lastGpsFixUtc <> DateTime.MinValue AndAlso movedKm > My.Settings.gpsRateLimitMaxSpeedKmh * (DateTime.UtcNow - _lastGpsFixUtc).TotalHours Then
+            Log("processGPSSentence: ignored a GPS position " & movedKm.ToString("F1") & " km away from the last one")
+            Return
+        End If
+        _lastGpsFixUtc = DateTime.UtcNow
+        _myAltitude = altitudeFeet
+        If speedMph >= 0 Then
+            _mySpeed = If(speedMph < My.Settings.gpsMinimumSpeedMilesPerHour, 0, CInt(speedMph))
+            If _mySpeed > 0 AndAlso course >= 0 Then _myHeading = course
+        End If
+        If convertKilometersToMiles(movedKm) >= My.Settings.gpsMinimumDistanceMiles Then
+            _myLatitude = latitude
+            _myLongitude = longitude
+            If My.Settings.mapShowMyPosition Then mapMyStation()
+            If My.Settings.mapCenterOnMyPosition Then MapControl1.Position = New PointLatLng(latitude, longitude)
+        End If
+        GPSData.UpdatePosition(_myLatitude, _myLongitude, _myAltitude, _mySpeed, _myHeading)
+        SendSmartBeaconsIfDue()
+    End Sub
 End Class

@@ -4327,6 +4327,30 @@ Namespace My
         
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("-32768, -32768")>  _
+        Public Property ansrvrGroupsWindowLocation() As Global.System.Drawing.Point
+            Get
+                Return CType(Me("ansrvrGroupsWindowLocation"),Global.System.Drawing.Point)
+            End Get
+            Set
+                Me("ansrvrGroupsWindowLocation") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("0, 0")>  _
+        Public Property ansrvrGroupsWindowSize() As Global.System.Drawing.Size
+            Get
+                Return CType(Me("ansrvrGroupsWindowSize"),Global.System.Drawing.Size)
+            End Get
+            Set
+                Me("ansrvrGroupsWindowSize") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
         Public Property messageThreadAutoPopUp() As Boolean
             Get

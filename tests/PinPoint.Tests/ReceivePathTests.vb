@@ -12,6 +12,7 @@ Namespace PinPoint.Tests
     ''' Packets fed to the main window as its readers feed them: APRS-IS lines to
     ''' processAPRSISDataWorker, TNC and simulation lines to processSerialDataWorker.
     ''' </summary>
+    <Collection("Main window")>
     Public Class ReceivePathTests
         Implements IDisposable
 

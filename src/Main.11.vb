@@ -587,7 +587,7 @@ Partial Public Class Main
             .CheckCharacters = False
         }
         Using reader As New StringReader(xmlText)
-            Using xmlReader = XmlReader.Create(reader, xmlSettings)
+            Using xmlReader = System.Xml.XmlReader.Create(reader, xmlSettings)
                 ' XDocument.Load reads the whole document before returning, so disposing both
                 ' readers afterwards doesn't affect the result.
                 Return XDocument.Load(xmlReader)

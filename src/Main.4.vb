@@ -473,7 +473,7 @@ Partial Public Class Main
         ' Each TNC is disconnected only when it is not already disconnected, but it is always
         ' disposed.
         For Each tnc As TncConnection In Tncs
-            If tnc.State <> TncConnectionState.Disconnected Then
+            If tnc.State <> TncState.Off Then
                 tnc.Disconnect()
             End If
             tnc.Dispose()

@@ -45,19 +45,33 @@ else
     echo "start.sh: /dev is not writable, so the GPS ($gps_device) and serial TNC ($tnc_device) stand-ins are not started" >&2
 fi
 
-# ---- Web stand-in (stubs/WebStandIn, its own issue): an HTTP proxy on 127.0.0.1 that answers the program's fixed
-# http(s) URLs. The helper writing it fills in its arguments, its port and the certificate step here.
+# ---- Web stand-in (stubs/WebStandIn): an HTTP proxy on 127.0.0.1 that answers the program's fixed http(s) URLs from
+# stubs/WebStandIn/data. The test CA (made once, kept in run/webcerts) is trusted for this HOME with cert-sync; the
+# site certificate naming the hosts of stubs/WebStandIn/hosts.cnf is made anew at each start.
 if [ -d stubs/WebStandIn ]; then
     web_port=8888
+    certs=$run/webcerts
+    mkdir -p "$certs"
+    if ! openssl x509 -checkend 86400 -noout -in "$certs/ca.crt" >/dev/null 2>&1; then
+        openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj "/CN=PinPoint stand-in test CA" \
+            -addext basicConstraints=critical,CA:TRUE -addext keyUsage=critical,keyCertSign,cRLSign \
+            -keyout "$certs/ca.key" -out "$certs/ca.crt" 2>> "$run/webcerts.log"
+    fi
+    openssl req -newkey rsa:2048 -nodes -subj "/CN=PinPoint web stand-in" -keyout "$certs/site.key" -out "$certs/site.csr" 2>> "$run/webcerts.log"
+    openssl x509 -req -in "$certs/site.csr" -CA "$certs/ca.crt" -CAkey "$certs/ca.key" -CAcreateserial -days 30 -sha256 \
+        -extfile stubs/WebStandIn/hosts.cnf -extensions site -out "$certs/site.crt" 2>> "$run/webcerts.log"
+    openssl pkcs12 -export -inkey "$certs/site.key" -in "$certs/site.crt" -passout pass: \
+        -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -out "$certs/site.p12"
+    cert-sync --user "$certs/ca.crt" >> "$run/webcerts.log"
     dotnet build stubs/WebStandIn -v q -nologo
-    mono stubs/WebStandIn/bin/Debug/net48/WebStandIn.exe --port "$web_port" < /dev/null > "$run/web.log" 2>&1 &
+    mono stubs/WebStandIn/bin/Debug/net48/WebStandIn.exe --port "$web_port" --cert "$certs/site.p12" < /dev/null > "$run/web.log" 2>&1 &
     pids+=($!)
     export https_proxy=http://127.0.0.1:$web_port http_proxy=http://127.0.0.1:$web_port no_proxy=127.0.0.1,localhost
 fi
 # ---- end of the web stand-in
 
 # Waits (up to 10 s) until the TCP stand-ins listen.
-for log in "$run/aprsis.log" "$run/kisstnc.log"; do
+for log in "$run/aprsis.log" "$run/kisstnc.log" "$run/web.log"; do
     for _ in $(seq 50); do grep -q "listening on" "$log" 2>/dev/null && break; sleep 0.2; done
     grep -q "listening on" "$log" || echo "start.sh: a stand-in did not start, see $log" >&2
 done

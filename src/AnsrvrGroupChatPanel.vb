@@ -167,7 +167,7 @@ Public NotInheritable Class AnsrvrGroupChatPanel
     Private Function ScaleForDpi(value As Integer) As Integer
         ' A DeviceDpi of zero falls back to 96, which means no scaling. Example: at 144 DPI,
         ' HeaderHeight 54 becomes 54 * 144 / 96 = 81.
-        Dim currentDpi = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim currentDpi = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * currentDpi / 96.0)
     End Function
 

@@ -62,7 +62,7 @@ Public NotInheritable Class AnsrvrSendViaPanel
 
     Private Function ScaleForDpi(value As Integer) As Integer
         ' A DeviceDpi of zero is treated as 96. For example, a 6px margin at 144 dpi becomes 9px.
-        Dim dpi = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim dpi = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(Math.Round(value * dpi / 96.0))
     End Function
 

@@ -99,7 +99,7 @@ Public Class BlocklistEntryDialog
 #Region "Layout"
 
     Private Function ScaleForDpi(value As Integer) As Integer
-        Dim dpi As Integer = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * dpi / 96.0)
     End Function
 

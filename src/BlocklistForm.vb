@@ -68,7 +68,7 @@ Public Class BlocklistForm
     ''' 150. A DeviceDpi of 0 falls back to 96, which leaves the value unchanged.
     ''' </summary>
     Private Function ScaleForDpi(value As Integer) As Integer
-        Dim dpi As Integer = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * dpi / 96.0)
     End Function
 

@@ -89,7 +89,7 @@ Public Class BlocklistSendPromptDialog
     ''' is 0.
     ''' </summary>
     Private Function ScaleForDpi(value As Integer) As Integer
-        Dim dpi As Integer = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * dpi / 96.0)
     End Function
 

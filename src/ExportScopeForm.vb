@@ -33,7 +33,7 @@ Public Class ExportScopeForm
     ''' </summary>
     Private Function ScaleForDpi(value As Integer) As Integer
 
-        Dim currentDpi As Integer = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim currentDpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
 
         Return CInt(value * currentDpi / 96.0)
 

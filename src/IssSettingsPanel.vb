@@ -108,7 +108,7 @@ Public Class IssSettingsPanel
     Private Function ScaleForDpi(value As Integer) As Integer
         ' A DeviceDpi of 0 falls back to 96, the 100 percent baseline. Example: 50 pixels at 144
         ' dpi gives 50 * 144 / 96 = 75.
-        Dim dpi As Integer = If(Me.DeviceDpi > 0, Me.DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         ' CInt rounds half to even. Example: 26 at 120 dpi is 32.5, which becomes 32.
         Return CInt(value * dpi / 96.0)
     End Function

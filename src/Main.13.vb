@@ -141,7 +141,7 @@ Partial Public Class Main
     ' line belongs to an import, otherwise just this one), and shows the
     ' floating color, width and opacity control above the map. Any edit already
     ' in progress is finished without committing before the new one begins.
-    Private Sub BeginTrackStyleEdit(ByVal route As GMapRoute)
+    Friend Sub BeginTrackStyleEdit(ByVal route As GMapRoute)
         ' Restyling is refused while a track is being drawn, and a Nothing route is ignored.
         If route Is Nothing OrElse _isDrawingTrack Then Exit Sub
         Try
@@ -364,7 +364,7 @@ Partial Public Class Main
     ' user and, on success, rebinds the session to that new file. Returns True
     ' on success; cancelling the dialog, or an export error, returns False and
     ' keeps edit mode open.
-    Private Function SaveImportToNewFile(ByVal session As GisImport, ByVal owner As IWin32Window) As Boolean
+    Friend Function SaveImportToNewFile(ByVal session As GisImport, ByVal owner As IWin32Window) As Boolean
         ' Using disposes the dialog on every exit path, including the early Returns.
         Using dlg As New SaveFileDialog()
             dlg.Title = "Save Import As"

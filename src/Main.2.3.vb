@@ -25,6 +25,13 @@ Partial Public Class Main
                         End Sub)
     End Sub
 
+    Private Sub OnWarningsRefreshFailed(sender As Object, e As WeatherWarnings.WarningErrorEventArgs)
+        Dim eventText As String = "Weather Alerts refresh failed: " & e.SourceException.Message
+        SafeBeginInvoke(Sub()
+                            ReportOverlayRefreshFailure(_isWarningsRefreshFailureReported, eventText)
+                        End Sub)
+    End Sub
+
     Private Sub OnWarningsRefreshed(sender As Object, e As WeatherWarnings.WarningRefreshEventArgs)
         SafeBeginInvoke(Sub()
                             ReportOverlayRefreshRecovered(_isWarningsRefreshFailureReported, "Weather Alerts")
@@ -81,8 +88,9 @@ Partial Public Class Main
         If My.Computer.Keyboard.ShiftKeyDown Then Return
         _suppressNextPolygonClick = True
         Dim refreshTime = If(_wildfire IsNot Nothing, _wildfire.LastRefresh, DateTime.MinValue)
-        Using dlg As New WildfireDetailForm(e, refreshTime)
+        Using dlg As New WildfireDetailForm(e, refreshTime, IsAdsbAreaForFire(e))
             dlg.ShowDialog(Me)
+            If dlg.WantsAircraftArea Then ToggleAdsbAreaForFire(e)
         End Using
         BeginInvoke(Sub() _suppressNextPolygonClick = False)
     End Sub

@@ -151,7 +151,7 @@ Partial Public Class Main
             If unreadCount = _authorBadgeCount AndAlso _authorStatusLabel.Image IsNot Nothing Then Exit Sub
 
             ' DPI-aware render, recolored to the status bar's theme colour.
-            Dim dpiScale As Single = DeviceDpi / 96.0F
+            Dim dpiScale As Single = ScreenDpi() / 96.0F
             ' Scale is device DPI over 96, so 144 DPI gives 1.5. The bitmap is drawn fresh for
             ' the current count and status bar text colour.
             Dim newIcon As Bitmap = AuthorMessagesForm.CreateStatusIcon(unreadCount, dpiScale, StatusStrip1.ForeColor)

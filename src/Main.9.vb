@@ -596,7 +596,7 @@ Partial Public Class Main
             Try
                 ' DPI is read from the control, from a GDI surface and from the current screen.
                 ' Comparing the three in one entry shows scaling mismatches.
-                builder.Append("Control.DeviceDpi=" & Me.DeviceDpi & ", ")
+                builder.Append("Control.DeviceDpi=" & ScreenDpi() & ", ")
             Catch ex As Exception
                 builder.Append("Control.DeviceDpi=<error: " & ex.Message & ">, ")
             End Try

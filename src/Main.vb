@@ -106,7 +106,7 @@ Partial Public Class Main
     ''' ImageList that holds the station symbol images; a symbol is looked up by its index or key in
     ''' this list.
     ''' </summary>
-    Public symbolList As ImageList
+    Public symbolList As New ImageList
     ''' <summary>
     ''' The client and its stream are Shared, so the program has one connection to the internet
     ''' reporting network, used by every code path that reads or writes it.

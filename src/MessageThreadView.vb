@@ -322,7 +322,7 @@ Public Class MessageThreadView
     Private Function ScaleForDpi(value As Integer) As Integer
         ' DeviceDpi is the DPI of the control's current monitor. A non-positive value falls back
         ' to 96, the 100% baseline.
-        Dim dpi As Integer = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         ' Example: at 144 DPI, OuterPadding 12 becomes CInt(12 * 144 / 96) = 18.
         Return CInt(value * dpi / 96.0)
     End Function

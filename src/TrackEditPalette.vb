@@ -92,7 +92,7 @@ Friend Class TrackEditPalette
     Private Function ScaleForDpi(value As Integer) As Integer
         ' A DeviceDpi of 0 falls back to 96, giving a factor of 1. For example, at 144 DPI a
         ' logical 30 becomes 30 * 144 / 96 = 45 pixels.
-        Dim dpi As Integer = If(Me.DeviceDpi > 0, Me.DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * dpi / 96.0)
     End Function
 

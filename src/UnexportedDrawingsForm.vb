@@ -34,7 +34,7 @@ Public Class UnexportedDrawingsForm
 
     'Returns a logical (96-DPI) measurement scaled to the form's current DPI setting.
     Private Function ScaleForDpi(ByVal value As Integer) As Integer
-        Dim dpi As Integer = If(Me.DeviceDpi > 0, Me.DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * dpi / 96.0)
     End Function
 

@@ -145,7 +145,7 @@ Public Class WeatherDashboardForm
     Private Function ScaleForDpi(value As Integer) As Integer
         ' DeviceDpi is the DPI of the monitor the form is on, and 96 is the 100% baseline, used if
         ' DeviceDpi reports 0. For example, 640 at 144 DPI gives 640 * 144 / 96 = 960.
-        Dim dpi As Integer = If(DeviceDpi > 0, DeviceDpi, 96)
+        Dim dpi As Integer = If(ScreenDpi() > 0, ScreenDpi(), 96)
         Return CInt(value * dpi / 96.0)
     End Function
 

@@ -568,4 +568,13 @@ Module functions
 
 #End Region
 
+    ''' <summary>
+    ''' The screen's DPI, used where the forms scale their layout; Mono's WinForms has no Control.DeviceDpi.
+    ''' </summary>
+    Public Function ScreenDpi() As Integer
+        Using screenGraphics As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+            Return CInt(screenGraphics.DpiX)
+        End Using
+    End Function
+
 End Module

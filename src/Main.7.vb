@@ -64,7 +64,7 @@ Partial Public Class Main
                 Case "XonXoff & Hardware"
                     _GPSSerialPort.Handshake = Handshake.RequestToSendXOnXOff
             End Select
-            _GPSSerialPort.DiscardNull = False
+            ' DiscardNull stays at its default, False: Mono's SerialPort throws when it is set.
             ' ReadLine in gpsRead waits at most this long; the TimeoutException lets the loop
             ' check _GPScontinue again.
             _GPSSerialPort.ReadTimeout = My.Settings.serialportReadTimeout

@@ -408,7 +408,7 @@ Friend NotInheritable Class TncConnection
         End Select
 
         ' NUL bytes are kept because KISS frames carry binary data.
-        port.DiscardNull = False
+        ' DiscardNull stays at its default, False: Mono's SerialPort throws when it is set.
 
         'Limit translation: control characters will be translated       
         'Byte values 0 to 31 are control characters. See this address for more info about ASCII control characters: http://msdn.microsoft.com/en-us/library/e2ak43ws.aspx

@@ -300,7 +300,7 @@ NotInheritable Class PositionEncoder
 
         messageBits = GetMicEMessageBits(status)
 
-        Dim custom As Boolean     = (status >= MicEStatus.Custom1)
+        Dim custom As Boolean     = (status >= MicEStatus.Custom0)
         Dim northern As Boolean   = (report.Latitude >= 0.0)
         ' The longitude offset flag is set for degrees 0-9 and 100 and above. These are the ranges
         ' that shift the degree code below.
@@ -432,9 +432,9 @@ NotInheritable Class PositionEncoder
 
         End If
 
-        ' Custom statuses count from Custom1, so Custom1 maps like value 0. The code is 7 minus
+        ' Custom statuses count from Custom0, so Custom0 maps like value 0. The code is 7 minus
         ' the value, so value 0 sets all three bits.
-        Dim value As Integer = If(status >= MicEStatus.Custom1, CInt(status) - CInt(MicEStatus.Custom1), CInt(status))
+        Dim value As Integer = If(status >= MicEStatus.Custom0, CInt(status) - CInt(MicEStatus.Custom0), CInt(status))
         Dim messageCode As Integer = 7 - value
 
         Return {(messageCode And 4) <> 0,

@@ -12,6 +12,10 @@ Public Class Splash
         If StartupProgressBar.Value < StartupProgressBar.Maximum Then StartupProgressBar.Value += 1
         StepLabel.Text = stepText
         Refresh()
+        ' Mono's Refresh paints only the form at once, not its labels, so each child is refreshed too.
+        For Each child As Control In Controls
+            child.Refresh()
+        Next
     End Sub
 
 End Class

@@ -16,7 +16,8 @@ Namespace Global.GMap.NET.WindowsForms
 
         ''' <summary>Shapes are clipped to the view plus this margin before drawing (GDI+ fails on huge coordinates).</summary>
         Private Const ClipMargin As Integer = 1000
-        Private Const TileThreads As Integer = 2
+        ' One tile thread: under Mono, End (Environment.Exit) hangs while two threads wait on the same lock.
+        Private Const TileThreads As Integer = 1
 
         Public Event OnMarkerClick As MarkerClickHandler
         Public Event OnMarkerEnter As MarkerHoverHandler

@@ -236,7 +236,8 @@ Partial Public Class Main
     ''' </summary>
     Private Sub SendMessageToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SendMessageToolStripMenuItem.Click
         If _contextMenuCallsign = "" Then Exit Sub
-        OpenMessageTo(_contextMenuCallsign, Nothing)
+        ' The marker's tag shows a slashed zero Ø; the addressee is sent with the digit 0, as APRS-IS knows it.
+        OpenMessageTo(_contextMenuCallsign.Replace("Ø", "0"), Nothing)
     End Sub
 
 #End Region

@@ -137,7 +137,9 @@ Partial Public Class Options
         ' provider by its Name. The list leaves out hidden providers, so a saved hidden name
         ' matches nothing here. SetMapProvider then replaces that name.
         Me.MapProviderComboBox.ValueMember = "Name"
-        Me.MapProviderComboBox.DataSource = GMapProviders.List.Where(Function(p) Not HiddenProviders.Contains(p.Name)).ToList()
+        ' An array, not a List: Mono reads a List's item properties from its first item's type, so
+        ' showing a provider of another type threw and closed the program.
+        Me.MapProviderComboBox.DataSource = GMapProviders.List.Where(Function(p) Not HiddenProviders.Contains(p.Name)).ToArray()
         Me.MapProviderComboBox.SelectedValue = My.MySettings.Default.mapProvider
         ' Besides selecting the combo item, SetMapProvider also applies the provider to the main
         ' map, so opening the dialog reapplies the saved provider.

@@ -30,7 +30,7 @@ Partial Friend NotInheritable Class Services
         _fires = CType(ReadJson("wildfires.json"), JObject)
         Dim lines As String() = File.ReadAllLines(Path.Combine(folder, "tle.txt")).Where(Function(l) l.Trim().Length > 0).ToArray()
         For i As Integer = 0 To lines.Length - 3 Step 3
-            _orbits.Add(Orbit.Parse(lines(i), lines(i + 1), lines(i + 2)))
+            _orbits.Add(Orbit.Parse(lines(i), EpochAtStart(lines(i + 1)), lines(i + 2)))
         Next
         For Each line As String In File.ReadAllLines(Path.Combine(folder, "tle-groups.txt"))
             Dim words As String() = line.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
@@ -171,6 +171,17 @@ Partial Friend NotInheritable Class Services
             text.Append(orbit.Line1).Append(vbCrLf).Append(orbit.Line2).Append(vbCrLf)
         Next
         Return Reply.Text(200, If(text.Length = 0, "No GP data found", text.ToString()))
+    End Function
+
+    ''' <summary>
+    ''' Line 1 of an element set with its epoch moved to the stand-in's start and its checksum made anew: the program
+    ''' uses no set more than 14 days from its epoch, so the data's fixed epochs would go stale.
+    ''' </summary>
+    Private Shared Function EpochAtStart(line1 As String) As String
+        Dim epoch As String = _startUtc.ToString("yy", Invariant) & (_startUtc.DayOfYear + _startUtc.TimeOfDay.TotalDays).ToString("000.00000000", Invariant)
+        Dim body As String = line1.Substring(0, 18) & epoch & line1.Substring(32, 36)
+        Dim sum As Integer = body.Sum(Function(c) If(Char.IsDigit(c), AscW(c) - 48, If(c = "-"c, 1, 0)))
+        Return body & (sum Mod 10).ToString(Invariant)
     End Function
 
     ''' <summary>Where the ISS of tle.txt is now, in the reply form of wheretheiss.at (units=kilometers or miles).</summary>

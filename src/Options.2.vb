@@ -48,8 +48,9 @@ Partial Public Class Options
 
     ''' <summary>
     ''' Anchored only at the start and case-insensitive, so "com3" and "COM12 (USB)" both match.
+    ''' Under Mono on Linux the ports are named like "/dev/ttyUSB0", so those names match too.
     ''' </summary>
-    Private Shared ReadOnly ComPortNamePattern As New Regex("^COM\d+", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly ComPortNamePattern As New Regex("^(COM\d+|/dev/tty\w+)", RegexOptions.IgnoreCase)
     ''' <summary>
     ''' Group 1 captures the twelve hex digits between "&amp;" and "_"; for "X&amp;001122AABBCC_0"
     ''' it yields "001122AABBCC", and a shorter or longer run does not match.

@@ -438,9 +438,9 @@ Partial Public Class Options
         If entry Is Nothing Then Return ""
         Dim match As Match = ComPortNamePattern.Match(entry.ToString().Trim())
         If match.Success Then
-            ' The match is upper-cased so comparisons with other names from this method give the
-            ' same result regardless of case.
-            Return match.Value.ToUpperInvariant()
+            ' A COM name is upper-cased so comparisons with other names from this method give the
+            ' same result regardless of case; a Linux device path (Mono) is case-sensitive and kept.
+            Return If(match.Value.StartsWith("/"), match.Value, match.Value.ToUpperInvariant())
         End If
         Return ""
     End Function

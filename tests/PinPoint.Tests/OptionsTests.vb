@@ -51,6 +51,12 @@ Namespace PinPoint.Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub PortListKeepsMonoSerialDeviceNames()
+            Assert.Equal("/dev/ttyUSB0", Global.PinPoint.Options.GetPortNameFromEntry("/dev/ttyUSB0"))
+            Assert.Equal("COM3", Global.PinPoint.Options.GetPortNameFromEntry("com3 (USB)"))
+        End Sub
+
         ''' <summary>
         ''' Runs the action while a timer closes every message box the dialog shows, and returns
         ''' them as "caption|text". Under Mono a message box is a form with its text in msgbox_text.

@@ -408,7 +408,7 @@ Partial Public Class Main
                                                    GisImportFormat.Gpx, GisImportFormat.Kml)
                 ' The predicate picks from the whole overlay only the items that belong to this
                 ' session, so other tracks on the map are not exported.
-                Dim predicate As Func(Of Object, Boolean) = AddressOf session.Contains
+                Dim predicate As Func(Of Object, Boolean) = Function(item) Not session.Contains(item)
                 If format = GisImportFormat.Gpx Then
                     GisExporter.ExportGpx(routesOverlay, path, predicate)
                 Else

@@ -3,10 +3,10 @@
 ''' and the licence agreement accepted on the first run.
 ''' </summary>
 Public Class About
+    Inherits NoticeForm
 
     Public Sub New()
-        InitializeComponent()
-        AboutTextBox.Text = String.Join(vbCrLf, {
+        MyBase.New("Credits, Copyrights and License", New Size(620, 460),
             "PinPoint APRS, version " & My.Application.Info.Version.ToString(),
             "",
             "CREDITS",
@@ -17,7 +17,7 @@ Public Class About
             "Map tiles, weather radar, weather alerts, wildfire data, satellite elements and aircraft positions are the property of the services that publish them and are shown under their terms.",
             "Station positions, messages and weather reports belong to the stations that send them.",
             "",
-            License.AgreementText})
+            License.AgreementText)
     End Sub
 
 End Class

@@ -3,10 +3,10 @@
 ''' the Options window follows it.
 ''' </summary>
 Public Class WelcomeForm
+    Inherits NoticeForm
 
     Public Sub New()
-        InitializeComponent()
-        WelcomeTextBox.Text = String.Join(vbCrLf, {
+        MyBase.New("Welcome to PinPoint APRS", New Size(560, 330),
             "Welcome to PinPoint APRS.",
             "",
             "When you close this window the Options window opens. Enter at least your callsign and your position there; add your APRS-IS passcode to send on the internet, and set up your TNC or GPS if you have one.",
@@ -15,7 +15,7 @@ Public Class WelcomeForm
             "",
             "Press F1 to send your position, F6 to send a message and F2 to open Options again at any time.",
             "",
-            "Problems and notices are listed in View > Events; the status bar shows how many are new."})
+            "Problems and notices are listed in View > Events; the status bar shows how many are new.")
     End Sub
 
 End Class

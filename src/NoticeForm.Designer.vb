@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
-Partial Class About
+Partial Class NoticeForm
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -22,23 +22,23 @@ Partial Class About
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        Me.AboutTextBox = New System.Windows.Forms.TextBox()
+        Me.NoticeTextBox = New System.Windows.Forms.TextBox()
         Me.OkButton = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
-        'AboutTextBox
+        'NoticeTextBox
         '
-        Me.AboutTextBox.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.NoticeTextBox.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.AboutTextBox.BackColor = System.Drawing.SystemColors.Window
-        Me.AboutTextBox.Location = New System.Drawing.Point(12, 12)
-        Me.AboutTextBox.Multiline = True
-        Me.AboutTextBox.Name = "AboutTextBox"
-        Me.AboutTextBox.ReadOnly = True
-        Me.AboutTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
-        Me.AboutTextBox.Size = New System.Drawing.Size(596, 392)
-        Me.AboutTextBox.TabIndex = 1
+        Me.NoticeTextBox.BackColor = System.Drawing.SystemColors.Window
+        Me.NoticeTextBox.Location = New System.Drawing.Point(12, 12)
+        Me.NoticeTextBox.Multiline = True
+        Me.NoticeTextBox.Name = "NoticeTextBox"
+        Me.NoticeTextBox.ReadOnly = True
+        Me.NoticeTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+        Me.NoticeTextBox.Size = New System.Drawing.Size(596, 392)
+        Me.NoticeTextBox.TabIndex = 1
         '
         'OkButton
         '
@@ -51,25 +51,25 @@ Partial Class About
         Me.OkButton.Text = "OK"
         Me.OkButton.UseVisualStyleBackColor = True
         '
-        'About
+        'NoticeForm
         '
         Me.AcceptButton = Me.OkButton
         Me.CancelButton = Me.OkButton
         Me.ClientSize = New System.Drawing.Size(620, 460)
         Me.Controls.Add(Me.OkButton)
-        Me.Controls.Add(Me.AboutTextBox)
+        Me.Controls.Add(Me.NoticeTextBox)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
-        Me.Name = "About"
+        Me.Name = "NoticeForm"
         Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
-        Me.Text = "Credits, Copyrights and License"
+        Me.Text = "Notice"
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
     End Sub
 
-    Friend WithEvents AboutTextBox As TextBox
+    Friend WithEvents NoticeTextBox As TextBox
     Friend WithEvents OkButton As Button
 End Class

@@ -540,7 +540,7 @@ Partial Public Class Main
             message.GroupName = groupName
             MessageStore.Add(message, MessageFolder.Ansrvr)
             MessagingForm.OnStoreChanged(MessageFolder.Ansrvr)
-            NotifyAnsrvrGroupMessage(fromCall, groupName, text)
+            NotifyAnsrvrGroupMessage(fromCall, groupName, If(isGroupChat, AnsrvrProtocol.Parse(text, False).Text, text))
         Else
             MessageStore.Add(message, MessageFolder.Inbox)
             MessagingForm.OnStoreChanged(MessageFolder.Inbox)

@@ -560,6 +560,16 @@ Partial Public Class Main
 
     End Sub
 
+    Private Sub MapControl1_Resize(sender As Object, e As EventArgs) Handles MapControl1.Resize
+
+        ' A resized window shows another part of the map, so an open warning list is told, as on
+        ' a drag or a zoom.
+        If _warningListForm IsNot Nothing AndAlso Not _warningListForm.IsDisposed Then
+            _warningListForm.NotifyViewportChanged()
+        End If
+
+    End Sub
+
     ' Build the filter key from the status bar text of a marker. When the text
     ' holds " from ", the part after it is used, prefixed with a "*" wildcard.
     Private Function ExtractFilterKey(ByVal markerText As String) As String

@@ -680,6 +680,10 @@ Partial Public Class Main
                 AddHandler _adsbLists.Changed, AddressOf OnAdsbListsChanged
             End If
 
+            ' An open window is brought forward rather than shown again, before the
+            ' refresh, which skips a hidden window.
+            If Not _adsbList.Visible Then _adsbList.Show() Else _adsbList.BringToFront()
+
             ' Stored entries are shown even when aircraft are switched off, so the window is
             ' useful while disconnected.
             _adsbList.ShowStoredEntries(_adsbLists.GetEntries())
@@ -688,9 +692,6 @@ Partial Public Class Main
             Else
                 RefreshAdsbList()
             End If
-
-            ' An open window is brought forward rather than shown again.
-            If Not _adsbList.Visible Then _adsbList.Show() Else _adsbList.BringToFront()
         Catch ex As Exception
             functions.Log("!!ShowAircraftListToolStripMenuItem_Click: " & ex.Message)
             My.Forms.EventsList.Write("The aircraft list could not be opened: " & ex.Message, EventSeverity.Warning)

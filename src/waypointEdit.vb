@@ -39,6 +39,7 @@ Public Class waypointEdit
             pMarker.Tag = "gpxwpt" & Main._GPXwaypointCounter.ToString
             Main._GPXwaypointCounter += 1 'gpx waypoint
             Main.routesOverlay.Markers.Add(pMarker)
+            Main.NoteMapContentChanged()
             Main.MapControl1.Invalidate()
             Me.DialogResult = DialogResult.OK
             Me.Close()

@@ -139,6 +139,7 @@ Partial Public Class Main
                 _objReports += 1
                 If info(statusAt).ToString() = KilledObjectStatus Then
                     If stations.Contains(name) Then DeleteStation(name)
+                    ShowLastHeardEntry("MSC", callsign, path, destination, info, source)
                     Log("processAPRSSentence: " & name & " killed by " & fromCall)
                     Return
                 End If
@@ -157,8 +158,7 @@ Partial Public Class Main
             Case "_"
                 ' Weather without a position, after an 8-character MMDDhhmm timestamp.
                 comment = If(info.Length > 9, info.Substring(9), "")
-                Dim weather As Weather = ParseWeather(comment)
-                If Not IsLocalWeatherEcho(callsign) Then _latestWeather(callsign) = New StationWeather With {.Report = weather, .ReceivedAt = DateTime.Now}
+                ShowWeather(callsign, path, destination, info, source, ParseWeather(comment))
 
             Case ">"
                 Dim status As AprsStatusParser.ParsedStatus = AprsStatusParser.Parse(info.Substring(1))
@@ -171,6 +171,8 @@ Partial Public Class Main
                     ShowWithoutPosition(callsign, path, destination, packet, source, direct, "", title & ": " & String.Join(", ", lines))
                 ElseIf info.StartsWith("T#") Then
                     updatePacketError(callsign, packet, "Invalid telemetry")
+                Else
+                    ShowLastHeardEntry("MSC", callsign, path, destination, info, source)
                 End If
 
             Case ":"
@@ -180,8 +182,9 @@ Partial Public Class Main
                 ShowNmeaPosition(fromCall, callsign, path, destination, info, packet, source, direct)
 
             Case Else
-                ' Queries, capabilities, user-defined and other formats are not shown.
+                ' Queries, capabilities, user-defined and other formats are listed as they came.
                 Log("processAPRSSentence: not decoded: " & packet)
+                ShowLastHeardEntry("MSC", callsign, path, destination, info, source)
         End Select
     End Sub
 
@@ -356,7 +359,7 @@ Partial Public Class Main
                 weather.WindDirection = extension.course.ToString()
                 weather.WindSpeed = extension.speed.ToString()
             End If
-            If Not IsLocalWeatherEcho(callsign) Then _latestWeather(callsign) = New StationWeather With {.Report = weather, .ReceivedAt = DateTime.Now}
+            ShowWeather(callsign, path, destination, comment, source, weather)
         End If
         Dim heardBefore As DateTime = StationLastHeard(callsign)
         updatePosition(callsign, path, latitude, longitude, altitude, comment.Trim(), status, destination, symbolTable, symbolCode, packet,
@@ -370,6 +373,44 @@ Partial Public Class Main
         ElseIf My.Settings.soundUpdateRXEnabled Then
             play(My.Settings.soundUpdateRX)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A weather report is kept for the station's map menu and listed with its readings in Last
+    ''' Heard, unless it is my own weather station's report coming back.
+    ''' </summary>
+    Private Sub ShowWeather(callsign As String, path As String, destination As String, text As String, source As dataSource, weather As Weather)
+        If IsLocalWeatherEcho(callsign) Then Return
+        _latestWeather(callsign) = New StationWeather With {.Report = weather, .ReceivedAt = DateTime.Now}
+        ShowLastHeardEntry("WTR", callsign, path, destination, text, source, BuildWeatherMenuLines(weather))
+    End Sub
+
+    ''' <summary>
+    ''' The station's entry in the Weather ("WTR") or Other packets ("MSC") section of Last Heard, REP
+    ''' or TCP as in updatePosition, replaced by each newer packet and kept in the same node cache.
+    ''' Its lines are the given ones, or else the packet's path and text.
+    ''' </summary>
+    Private Sub ShowLastHeardEntry(kind As String, callsign As String, path As String, destination As String, text As String, source As dataSource,
+                                   Optional lines As IEnumerable(Of String) = Nothing)
+        Dim sectionKey As String = If(source = dataSource.APRSIS, "TCP:", "REP:") & kind
+        Dim key As String = sectionKey & ":" & callsign
+        Dim entry As New TreeNode(callsign) With {.Name = key, .ImageKey = My.Settings.defaultNodeSymbol, .SelectedImageKey = My.Settings.defaultNodeSymbol,
+                                                  .Tag = New LastHeardEntryInfo(sectionKey, callsign, source, destination, path, text, GetRxTncNumber(source))}
+        For Each line As String In If(lines, {"Path: " & path, "Text: " & text})
+            entry.Nodes.Add(line, line, My.Settings.defaultNodeSymbol)
+        Next
+        Dim existing As TreeNode = Nothing
+        Dim isExpanded As Boolean = _treeNodeCache.TryGetValue(key, existing) AndAlso existing.IsExpanded
+        LastHeard.TreeView1.BeginUpdate()
+        Try
+            existing?.Remove()
+            _treeNodeCache(key) = entry
+            _lastHeardFilter.PlaceNewNode(entry)
+            _lastHeardFilter.ReevaluateStation(source, callsign)
+            If isExpanded Then entry.Expand()
+        Finally
+            LastHeard.TreeView1.EndUpdate()
+        End Try
     End Sub
 
     Private Shared Function StationLastHeard(callsign As String) As DateTime
@@ -399,6 +440,7 @@ Partial Public Class Main
         Dim latitudeAt As Integer = If(kind = "RMC", 3, If(kind = "GGA", 2, -1))
         If latitudeAt < 0 OrElse fields.Length < 10 Then
             Log("processAPRSSentence: not decoded: " & packet)
+            ShowLastHeardEntry("MSC", callsign, path, destination, info, source)
             Return
         End If
         Dim latitude, longitude, value As Double
@@ -489,6 +531,8 @@ Partial Public Class Main
         Dim numbering As Match = _reMsgNumber.Match(body)
         Dim msgNumber As String = If(numbering.Success, numbering.Groups(1).Value, "")
         Dim text As String = If(numbering.Success, body.Substring(0, numbering.Index), body).TrimEnd()
+        ' Bulletins, announcements and the messages and acks of other stations are listed as other packets.
+        If Not IsMyCallsign(addressee) Then ShowLastHeardEntry("MSC", callsign, path, destination, info, source)
         ' Telemetry definitions are addressed to the station whose telemetry they describe.
         If _telemetryService.TryStoreDefinition(addressee, text) Then Return
         Dim via As MessageVia = If(source = dataSource.APRSIS, MessageVia.AprsIs, MessageVia.RF)

@@ -129,6 +129,20 @@ Namespace PinPoint.Tests
         End Sub
 
         <Fact>
+        Public Sub WeatherAndOtherPacketsGetTheirLastHeardSections()
+            FromAprsIs("K1WXS-13>APRS,TCPIP*:!3921.50N/10453.00W_220/004g010t045r000p000P000h55b10150Weather station")
+            _main.processSerialDataWorker("K1WXR>APRS,WIDE2-1:_12151200c090s005g008t050h60b10100")
+            FromAprsIs("K1BULL>APRS,TCPIP*::BLN1     :Net tonight at 8pm")
+
+            Dim weather As String = String.Join(" | ", LastHeardLines("TCP:WTR:K1WXS-13"))
+            Assert.Contains("55 %", weather)
+            Assert.Contains("1015.0 mBar", weather)
+            Assert.Contains("60 %", String.Join(" | ", LastHeardLines("REP:WTR:K1WXR")))
+            Assert.Equal({"Path: TCPIP*", "Text: :BLN1     :Net tonight at 8pm"}, LastHeardLines("TCP:MSC:K1BULL"))
+            Assert.Equal("TCP:MSC", _main._treeNodeCache("TCP:MSC:K1BULL").Parent.Name)
+        End Sub
+
+        <Fact>
         Public Sub MessageToMeIsStoredCountedAndAcked()
             Using server As TcpClient = ConnectFakeAprsIs()
                 FromAprsIs("K1ABC>APRS,TCPIP*,qAC,T2TEST::K1ME-9   :Hello from the net{12")

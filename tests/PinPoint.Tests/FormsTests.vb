@@ -23,7 +23,7 @@ Namespace PinPoint.Tests
         ''' returns True when it dealt with the form. Message boxes it leaves alone are closed, and
         ''' after 15 s every dialog is, so a failure cannot hang the run.
         ''' </summary>
-        Private Shared Sub WithDialogs(answer As Func(Of Form, Boolean), action As Action)
+        Friend Shared Sub WithDialogs(answer As Func(Of Form, Boolean), action As Action)
             Dim handled As New HashSet(Of Form)
             Dim ticks As Integer = 0
             Using timer As New Timer With {.Interval = 100}

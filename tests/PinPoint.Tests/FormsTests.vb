@@ -51,11 +51,11 @@ Namespace PinPoint.Tests
         End Sub
 
         ' MsgBox shows a MessageBoxForm under Mono; CenteredMessageBox shows a plain Form.
-        Private Shared Function IsMessageBox(form As Form) As Boolean
+        Friend Shared Function IsMessageBox(form As Form) As Boolean
             Return form.GetType().Name = "MessageBoxForm" OrElse form.GetType() Is GetType(Form)
         End Function
 
-        Private Shared Function Texts(control As Control) As List(Of String)
+        Friend Shared Function Texts(control As Control) As List(Of String)
             Dim found As New List(Of String) From {control.Text}
             For Each child As Control In control.Controls
                 found.AddRange(Texts(child))

@@ -15,27 +15,40 @@ Namespace PinPoint.Tests
     Public Class GisTests
         Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
-        ' J38: a KMZ's point, line and polygon land on the map and are counted; a KMZ that is no zip gives its error.
-        <Fact>
-        Public Sub KmzImportPutsPointLineAndPolygonOnTheMapAndABrokenFileGivesItsMessage()
+        ' J38 and J39: a KMZ's or GeoJSON file's point, line and polygon land on the map and are counted;
+        ' a KMZ that is no zip, or a GeoJSON file that is no JSON, gives its error.
+        <Theory>
+        <InlineData("KMZ/KML", "KMZ Import Error|Error loading KMZ/KML file:")>
+        <InlineData("GeoJSON", "GeoJSON Import Error|The file does not contain valid JSON:")>
+        Public Sub ImportPutsPointLineAndPolygonOnTheMapAndABrokenFileGivesItsMessage(kind As String, brokenMessage As String)
             Dim folder As String = NewFolder()
-            Dim good As String = Path.Combine(folder, "area.kmz")
-            Using zip As New ZipArchive(File.Create(good), ZipArchiveMode.Create),
-                  writer As New StreamWriter(zip.CreateEntry("doc.kml").Open())
-                writer.Write("<kml xmlns=""http://www.opengis.net/kml/2.2""><Document>" &
-                             "<Style id=""s""><LineStyle><color>ff0000ff</color><width>3</width></LineStyle><PolyStyle><color>800000ff</color></PolyStyle></Style>" &
-                             "<Placemark><name>Summit</name><Point><coordinates>-72.0,49.0,0</coordinates></Point></Placemark>" &
-                             "<Placemark><name>Trail</name><styleUrl>#s</styleUrl><LineString><coordinates>-72.0,49.0 -72.1,49.1</coordinates></LineString></Placemark>" &
-                             "<Placemark><name>Lake</name><styleUrl>#s</styleUrl><Polygon><outerBoundaryIs><LinearRing><coordinates>-72,49 -72.1,49 -72.1,49.1 -72,49</coordinates></LinearRing></outerBoundaryIs></Polygon></Placemark>" &
-                             "</Document></kml>")
-            End Using
-            Dim broken As String = Path.Combine(folder, "broken.kmz")
-            File.WriteAllText(broken, "not a zip archive")
+            Dim isKmz As Boolean = kind = "KMZ/KML"
+            Dim good As String = Path.Combine(folder, If(isKmz, "area.kmz", "area.geojson"))
+            Dim broken As String = Path.Combine(folder, If(isKmz, "broken.kmz", "broken.geojson"))
+            If isKmz Then
+                Using zip As New ZipArchive(File.Create(good), ZipArchiveMode.Create),
+                      writer As New StreamWriter(zip.CreateEntry("doc.kml").Open())
+                    writer.Write("<kml xmlns=""http://www.opengis.net/kml/2.2""><Document>" &
+                                 "<Style id=""s""><LineStyle><color>ff0000ff</color><width>3</width></LineStyle><PolyStyle><color>800000ff</color></PolyStyle></Style>" &
+                                 "<Placemark><name>Summit</name><Point><coordinates>-72.0,49.0,0</coordinates></Point></Placemark>" &
+                                 "<Placemark><name>Trail</name><styleUrl>#s</styleUrl><LineString><coordinates>-72.0,49.0 -72.1,49.1</coordinates></LineString></Placemark>" &
+                                 "<Placemark><name>Lake</name><styleUrl>#s</styleUrl><Polygon><outerBoundaryIs><LinearRing><coordinates>-72,49 -72.1,49 -72.1,49.1 -72,49</coordinates></LinearRing></outerBoundaryIs></Polygon></Placemark>" &
+                                 "</Document></kml>")
+                End Using
+                File.WriteAllText(broken, "not a zip archive")
+            Else
+                File.WriteAllText(good, "{""type"":""FeatureCollection"",""features"":[" &
+                                  "{""type"":""Feature"",""properties"":{""name"":""Summit""},""geometry"":{""type"":""Point"",""coordinates"":[-72.0,49.0]}}," &
+                                  "{""type"":""Feature"",""properties"":{""name"":""Trail"",""stroke"":""#ff0000""},""geometry"":{""type"":""LineString"",""coordinates"":[[-72.0,49.0],[-72.1,49.1]]}}," &
+                                  "{""type"":""Feature"",""properties"":{""name"":""Lake"",""stroke"":""#0000ff"",""fill"":""#0000ff""},""geometry"":{""type"":""Polygon"",""coordinates"":[[[-72,49],[-72.1,49],[-72.1,49.1],[-72,49]]]}}]}")
+                File.WriteAllText(broken, "{""type"":""FeatureCollection"",""features"":[")
+            End If
+            Dim menuItem As ToolStripMenuItem = If(isKmz, PinPointForms.Forms.Main.ImportKMZFileToolStripMenuItem, PinPointForms.Forms.Main.ImportGeoJSONFileToolStripMenuItem)
             Dim state As New MapState()
             Try
-                Dim summary As String = ImportThroughMenu(PinPointForms.Forms.Main.ImportKMZFileToolStripMenuItem, good)
+                Dim summary As String = ImportThroughMenu(menuItem, good)
 
-                Assert.StartsWith("KMZ/KML Imported|", summary)
+                Assert.StartsWith(kind & " Imported|", summary)
                 Assert.Contains("Points:   1", summary)
                 Assert.Contains("Lines:    1", summary)
                 Assert.Contains("Polygons: 1", summary)
@@ -43,39 +56,7 @@ Namespace PinPoint.Tests
                 Assert.Equal({"Trail"}, Main.routesOverlay.Routes.Select(Function(route) route.Name))
                 Assert.Equal({"Lake"}, Main.routesOverlay.Polygons.Select(Function(polygon) polygon.Name))
 
-                Assert.StartsWith("KMZ Import Error|Error loading KMZ/KML file:", ImportThroughMenu(PinPointForms.Forms.Main.ImportKMZFileToolStripMenuItem, broken))
-                Assert.Null(GisImportRegistry.FindByPath(broken))
-            Finally
-                GisImportRegistry.Remove(GisImportRegistry.FindByPath(good))
-                state.Restore()
-                Directory.Delete(folder, True)
-            End Try
-        End Sub
-
-        ' J39: a GeoJSON file's point, line and polygon land on the map and are counted; a file that is no JSON gives its error.
-        <Fact>
-        Public Sub GeoJsonImportPutsPointLineAndPolygonOnTheMapAndABrokenFileGivesItsMessage()
-            Dim folder As String = NewFolder()
-            Dim good As String = Path.Combine(folder, "area.geojson")
-            File.WriteAllText(good, "{""type"":""FeatureCollection"",""features"":[" &
-                              "{""type"":""Feature"",""properties"":{""name"":""Summit""},""geometry"":{""type"":""Point"",""coordinates"":[-72.0,49.0]}}," &
-                              "{""type"":""Feature"",""properties"":{""name"":""Trail"",""stroke"":""#ff0000""},""geometry"":{""type"":""LineString"",""coordinates"":[[-72.0,49.0],[-72.1,49.1]]}}," &
-                              "{""type"":""Feature"",""properties"":{""name"":""Lake"",""stroke"":""#0000ff"",""fill"":""#0000ff""},""geometry"":{""type"":""Polygon"",""coordinates"":[[[-72,49],[-72.1,49],[-72.1,49.1],[-72,49]]]}}]}")
-            Dim broken As String = Path.Combine(folder, "broken.geojson")
-            File.WriteAllText(broken, "{""type"":""FeatureCollection"",""features"":[")
-            Dim state As New MapState()
-            Try
-                Dim summary As String = ImportThroughMenu(PinPointForms.Forms.Main.ImportGeoJSONFileToolStripMenuItem, good)
-
-                Assert.StartsWith("GeoJSON Imported|", summary)
-                Assert.Contains("Points:   1", summary)
-                Assert.Contains("Lines:    1", summary)
-                Assert.Contains("Polygons: 1", summary)
-                Assert.Contains("Summit", Main.routesOverlay.Markers.Select(Function(marker) marker.ToolTipText))
-                Assert.Equal({"Trail"}, Main.routesOverlay.Routes.Select(Function(route) route.Name))
-                Assert.Equal({"Lake"}, Main.routesOverlay.Polygons.Select(Function(polygon) polygon.Name))
-
-                Assert.StartsWith("GeoJSON Import Error|The file does not contain valid JSON:", ImportThroughMenu(PinPointForms.Forms.Main.ImportGeoJSONFileToolStripMenuItem, broken))
+                Assert.StartsWith(brokenMessage, ImportThroughMenu(menuItem, broken))
                 Assert.Null(GisImportRegistry.FindByPath(broken))
             Finally
                 GisImportRegistry.Remove(GisImportRegistry.FindByPath(good))

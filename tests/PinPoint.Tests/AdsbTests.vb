@@ -1,12 +1,19 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports System.Threading.Tasks
+Imports System.Windows.Forms
+Imports PinPointSettings = PinPoint.My.MySettings
 
 Namespace PinPoint.Tests
+    ' The ADS-B and ISS jobs below drive Main, whose APRS-IS session is Shared.
+    <Collection("Main window")>
     Public Class AdsbTests
+        Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
 
         ''' <summary>
         ''' An HTTP server on 127.0.0.1 (a free port) that answers each request with the next
@@ -122,6 +129,166 @@ Namespace PinPoint.Tests
                 Assert.Equal(429, ex.StatusCode)
                 Assert.Contains("User-Agent: " & Main.HttpUserAgent, server.Requests(0))
             End Using
+        End Sub
+
+        Private Shared Sub Run(mainForm As Main, handler As String, ParamArray args As Object())
+            GetType(Main).GetMethod(handler, Flags).Invoke(mainForm, If(args.Length = 0, {Nothing, EventArgs.Empty}, args))
+        End Sub
+
+        ''' <summary>
+        ''' Switches ADS-B on through Tools > Connect ADSB with no source to poll, hands Main one
+        ''' snapshot with one airliner heard just now, as the overlay hands each scan, runs body
+        ''' and switches ADS-B off again; the settings it touched are put back.
+        ''' </summary>
+        Private Shared Sub WithAircraftOnTheMap(mainForm As Main, body As Action(Of AdsbAircraft))
+            Dim settings As PinPointSettings = PinPointSettings.Default
+            Dim names As String() = {"adsbNoticeAccepted", "adsbUseLocal", "adsbUseAdsbLol", "adsbUseAdsbFi", "adsbRegion", "adsbUseSquawkFilter", "adsbSquawkList"}
+            Dim saved As Object() = names.Select(Function(name) settings(name)).ToArray()
+            settings.adsbNoticeAccepted = True
+            settings.adsbUseLocal = False
+            settings.adsbUseAdsbLol = False
+            settings.adsbUseAdsbFi = False
+            Try
+                Run(mainForm, "ShowAircraftToolStripMenuItem_Click")
+                Dim heard As List(Of AdsbAircraft) = AdsbReadsbJson.Parse(
+                    "{""aircraft"":[{""hex"":""3c6586"",""flight"":""DLH4AB  "",""lat"":51.5,""lon"":-0.125,""alt_baro"":35000,""gs"":452.3,""track"":271.4,""category"":""A3"",""seen_pos"":0}]}",
+                    "Local receiver", "1090", True, Date.UtcNow).ToList()
+                Run(mainForm, "OnAdsbSnapshotApplied", New AdsbSnapshot With {.ShownAircraft = heard, .HeardCount = 1, .MatchCount = 1, .GeneratedUtc = Date.UtcNow, .LastSuccessUtc = Date.UtcNow})
+                body(heard.Single())
+            Finally
+                Run(mainForm, "ShowAircraftToolStripMenuItem_Click")
+                For index As Integer = 0 To names.Length - 1
+                    settings(names(index)) = saved(index)
+                Next
+                settings.Save()
+            End Try
+        End Sub
+
+        ' J25: View > Aircraft List opened while ADS-B is on lists the aircraft of the last scan
+        ' at once, without waiting for the next one.
+        <Fact>
+        Public Sub AircraftListOpenedWhileAdsbIsOnListsTheAircraftAtOnce()
+            Dim mainForm As New Main()
+            Try
+                WithAircraftOnTheMap(mainForm,
+                    Sub(aircraft)
+                        Run(mainForm, "ShowAircraftListToolStripMenuItem_Click")
+                        Dim list As AdsbListForm = CType(GetType(Main).GetField("_adsbList", Flags).GetValue(mainForm), AdsbListForm)
+                        Try
+                            Dim grid As DataGridView = CType(GetType(AdsbListForm).GetField("_grid", Flags).GetValue(list), DataGridView)
+                            Assert.True(list.Visible)
+                            Assert.Equal({"DLH4AB"}, grid.Rows.Cast(Of DataGridViewRow)().Select(Function(row) CStr(row.Cells("Callsign").Value)))
+                        Finally
+                            list.Dispose()
+                        End Try
+                    End Sub)
+            Finally
+                mainForm.Dispose()
+            End Try
+        End Sub
+
+        ' J19: "Send to APRS" on an aircraft (from the list or its details), confirmed, sends it
+        ' on APRS-IS as an object at once; choosing it again stops it and sends its kill.
+        <Fact>
+        Public Sub AircraftSentToAprsGoesOutAsAnObjectAndStopSendsItsKill()
+            Dim settings As PinPointSettings = PinPointSettings.Default
+            Dim saved As Object() = {settings.aprsMyCallsign, settings.adsbAprsAllowed, settings.adsbAprsChannelsChosen, settings.adsbAprsSendAprsIs, TncSettings.AprsIsSendObjects}
+            Dim listener As New TcpListener(IPAddress.Loopback, 0)
+            listener.Start()
+            Dim client As New TcpClient()
+            client.Connect(IPAddress.Loopback, CType(listener.LocalEndpoint, IPEndPoint).Port)
+            Dim server As TcpClient = listener.AcceptTcpClient()
+            listener.Stop()
+            server.ReceiveTimeout = 5000
+            Dim mainForm As New Main()
+            Try
+                Main.APRSISclient = client
+                Main.APRSISstream = client.GetStream()
+                Main._APRSIScontinue = True
+                Main._APRSISConnected = True
+                Main._iGateLoggedIn = True
+                settings.aprsMyCallsign = "K1ME-9"
+                settings.adsbAprsAllowed = True
+                settings.adsbAprsChannelsChosen = True
+                settings.adsbAprsSendAprsIs = True
+                TncSettings.AprsIsSendObjects = True
+                Dim link As New StreamReader(server.GetStream())
+                WithAircraftOnTheMap(mainForm,
+                    Sub(aircraft)
+                        ' The first aircraft sent asks to confirm the channels; a timer in its loop says OK.
+                        Using confirm As New Timer With {.Interval = 100}
+                            AddHandler confirm.Tick,
+                                Sub()
+                                    For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                        box.DialogResult = DialogResult.OK
+                                    Next
+                                End Sub
+                            confirm.Start()
+                            Run(mainForm, "OnAdsbListActionRequested", aircraft, AdsbAircraftAction.ToggleSendToAprs)
+                        End Using
+                        Dim sent As String = link.ReadLine()
+                        Assert.StartsWith("K1ME-9>", sent)
+                        Assert.Contains(",TCPIP*:;DLH4AB   *", sent)
+                        Assert.Contains("z5130.00N/00007.50W", sent)
+
+                        Run(mainForm, "OnAdsbListActionRequested", aircraft, AdsbAircraftAction.ToggleSendToAprs)
+                        Assert.Contains(",TCPIP*:;DLH4AB   _", link.ReadLine())
+                    End Sub)
+            Finally
+                settings.aprsMyCallsign = saved(0)
+                settings.adsbAprsAllowed = saved(1)
+                settings.adsbAprsChannelsChosen = saved(2)
+                settings.adsbAprsSendAprsIs = saved(3)
+                TncSettings.AprsIsSendObjects = saved(4)
+                settings.Save()
+                Main._APRSIScontinue = False
+                Main._APRSISConnected = False
+                Main._iGateLoggedIn = False
+                Main.APRSISstream = Nothing
+                Main.APRSISclient = Nothing
+                client.Close()
+                server.Close()
+                mainForm.Dispose()
+            End Try
+        End Sub
+
+        ' TLE lines end in a check digit: the digits summed, each minus sign counting one, mod 10.
+        Private Shared Function WithChecksum(line As String) As String
+            Return line & (line.Sum(Function(c) If(Char.IsDigit(c), AscW(c) - AscW("0"c), If(c = "-"c, 1, 0))) Mod 10)
+        End Function
+
+        ' J23: Map > ISS & Satellites with an ISS element set saved as the last CelesTrak answer:
+        ' the marker stands where that orbit puts the ISS now. The set starts the orbit at its
+        ' ascending node this very second, so a plain Kepler orbit gives the place; what SGP4
+        ' adds to it (about 0.06 degrees here) is well inside the 0.2 degrees allowed.
+        <Fact>
+        Public Sub IssMarkerStandsWhereItsElementSetPutsIt()
+            Dim cacheFile As String = DataLocationService.GetFilePath("PinPointSatelliteElements.json")
+            Dim savedCache As Byte() = If(File.Exists(cacheFile), File.ReadAllBytes(cacheFile), Nothing)
+            Dim startOfYear As New Date(Date.UtcNow.Year, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+            Dim day As String = ((Date.UtcNow - startOfYear).TotalDays + 1).ToString("000.00000000", CultureInfo.InvariantCulture)
+            Dim epoch As Date = startOfYear.AddDays(Double.Parse(day, CultureInfo.InvariantCulture) - 1)
+            Dim line1 As String = WithChecksum("1 25544U 98067A   " & (startOfYear.Year Mod 100).ToString("00") & day & "  .00000000  00000-0  00000-0 0  999")
+            Dim line2 As String = WithChecksum("2 25544  51.6400 100.0000 0005000   0.0000   0.0000 15.50000000    1")
+            File.WriteAllText(cacheFile, "{""IssFetchedUtc"":""" & Date.UtcNow.ToString("o") & """,""Sets"":[{""Name"":""ISS (ZARYA)"",""Line1"":""" & line1 & """,""Line2"":""" & line2 & """}]}")
+            Dim mainForm As New Main()
+            Try
+                Dim shownAt As Date = Date.UtcNow
+                Run(mainForm, "ShowIssToolStripMenuItem_Click")
+
+                Dim marker As IssMarker = mainForm.MapControl1.Overlays.SelectMany(Function(overlay) overlay.Markers).OfType(Of IssMarker)().Single()
+                Dim inclination As Double = 51.64 * Math.PI / 180
+                Dim fromNode As Double = 2 * Math.PI * 15.5 * (shownAt - epoch).TotalDays
+                Dim siderealDegrees As Double = 280.46061837 + 360.98564736629 * (shownAt - New Date(2000, 1, 1, 12, 0, 0, DateTimeKind.Utc)).TotalDays
+                Dim latitude As Double = Math.Asin(Math.Sin(inclination) * Math.Sin(fromNode)) * 180 / Math.PI
+                Dim longitude As Double = 100 + Math.Atan2(Math.Cos(inclination) * Math.Sin(fromNode), Math.Cos(fromNode)) * 180 / Math.PI - siderealDegrees
+                Assert.InRange(marker.Position.Lat - latitude, -0.2, 0.2)
+                Assert.InRange(((marker.Position.Lng - longitude) Mod 360 + 540) Mod 360 - 180, -0.2, 0.2)
+            Finally
+                Run(mainForm, "ShowIssToolStripMenuItem_Click")
+                mainForm.Dispose()
+                If savedCache IsNot Nothing Then File.WriteAllBytes(cacheFile, savedCache) Else File.Delete(cacheFile)
+            End Try
         End Sub
 
     End Class

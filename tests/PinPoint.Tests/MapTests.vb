@@ -164,13 +164,13 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub StationMenuGivesDistanceAndBearingAndQrzOpensTheCallWithoutSsid()
-            ' J29: Process.Start looks a URL up as a program on PATH under Mono, so a script at the
-            ' path of the expected URL records that it was opened.
+            ' J29: the URL the program opens reaches xdg-open (through the shim scripts/test.sh preloads,
+            ' as a desktop would), so an xdg-open first on PATH records the URL.
             Dim folder As String = Path.Combine(Path.GetTempPath(), "browser-" & Guid.NewGuid().ToString("N"))
             Dim opened As String = Path.Combine(folder, "opened")
-            Dim browser As String = Path.Combine(folder, "http:", "www.qrz.com", "db", "K1ABC")
-            Directory.CreateDirectory(Path.GetDirectoryName(browser))
-            System.IO.File.WriteAllText(browser, "#!/bin/sh" & vbLf & "echo ""$0"" > """ & opened & """" & vbLf)
+            Dim browser As String = Path.Combine(folder, "xdg-open")
+            Directory.CreateDirectory(folder)
+            System.IO.File.WriteAllText(browser, "#!/bin/sh" & vbLf & "echo ""$1"" > """ & opened & """" & vbLf)
             Process.Start("chmod", "+x """ & browser & """").WaitForExit()
             Dim savedPath As String = Environment.GetEnvironmentVariable("PATH")
             Dim saved As Object() = {Main._myLatitude, Main._myLongitude, Main._myAltitude, Main._metric}
@@ -196,7 +196,7 @@ Namespace PinPoint.Tests
                     Thread.Sleep(20)
                 End While
                 Assert.True(System.IO.File.Exists(opened), "http://www.qrz.com/db/K1ABC was not opened")
-                Assert.EndsWith("http://www.qrz.com/db/K1ABC", System.IO.File.ReadAllText(opened).Trim())
+                Assert.Equal("http://www.qrz.com/db/K1ABC", System.IO.File.ReadAllText(opened).Trim())
             Finally
                 Environment.SetEnvironmentVariable("PATH", savedPath)
                 Main._myLatitude = saved(0)

@@ -40,17 +40,7 @@ Namespace PinPoint.Tests
             _main = New Global.PinPoint.Main()
             ' With a handle, what the readers post with BeginInvoke reaches this thread.
             Dim handle As IntPtr = _main.Handle
-            ' What MapControl1_Load prepares for the receive path: the station layer, the symbol
-            ' list, the Last Heard sections and filter, and the packet filter.
-            Global.PinPoint.Main.iconOverlay = New GMapOverlay("iconOverlay")
-            _main.symbolList = New ImageList()
-            Dim tree As TreeView = PinPointForms.Forms.LastHeard.TreeView1
-            Dim parents As Dictionary(Of String, TreeNode) = CType(Field("_treeParents"), Dictionary(Of String, TreeNode))
-            For Each key As String In {"REP:POS", "TCP:POS", "REP:MSC", "TCP:MSC", "REP:WTR", "TCP:WTR", "ERR"}
-                parents(key) = tree.Nodes.Find(key, True)(0)
-            Next
-            _main._lastHeardFilter = New LastHeardFilterController(tree, parents, _main._treeNodeCache)
-            PacketFilterService.Load()
+            ReceivePathTests.PrepareReceivePath(_main)
             _listener.Start()
         End Sub
 

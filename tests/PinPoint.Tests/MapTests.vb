@@ -224,14 +224,7 @@ Namespace PinPoint.Tests
             Try
                 settings.mapShowMyPosition = True
                 Main.stations = New Collection()
-                Main.iconOverlay = New GMapOverlay("iconOverlay")
-                mainForm.symbolList = New ImageList()
-                Dim parents = CType(GetType(Main).GetField("_treeParents", Flags).GetValue(mainForm), Dictionary(Of String, TreeNode))
-                For Each key As String In {"REP:POS", "TCP:POS", "REP:MSC", "TCP:MSC", "REP:WTR", "TCP:WTR", "ERR"}
-                    parents(key) = tree.Nodes.Find(key, True)(0)
-                Next
-                mainForm._lastHeardFilter = New LastHeardFilterController(tree, parents, mainForm._treeNodeCache)
-                PacketFilterService.Load()
+                ReceivePathTests.PrepareReceivePath(mainForm)
                 mainForm.processSerialDataWorker("K1ABC-9>APRS,WIDE1-1:!4903.50N/07201.75W-Home")
                 Assert.True(Main.stations.Contains("K1ABC-9"))
                 Assert.True(mainForm._treeNodeCache.ContainsKey("REP:POS:K1ABC-9"))

@@ -22,17 +22,8 @@ Namespace PinPoint.Tests
         Public Sub New()
             PinPointSettings.Default.aprsMyCallsign = "K1ME-9"
             _main = New Global.PinPoint.Main()
-            ' What MapControl1_Load prepares for the receive path: the station layer, the symbol
-            ' list, the Last Heard sections and filter, the packet filter and the message toast.
-            Global.PinPoint.Main.iconOverlay = New GMapOverlay("iconOverlay")
-            _main.symbolList = New ImageList()
-            Dim tree As TreeView = PinPointForms.Forms.LastHeard.TreeView1
-            Dim parents As Dictionary(Of String, TreeNode) = CType(Field("_treeParents"), Dictionary(Of String, TreeNode))
-            For Each key As String In {"REP:POS", "TCP:POS", "REP:MSC", "TCP:MSC", "REP:WTR", "TCP:WTR", "ERR"}
-                parents(key) = tree.Nodes.Find(key, True)(0)
-            Next
-            _main._lastHeardFilter = New LastHeardFilterController(tree, parents, _main._treeNodeCache)
-            PacketFilterService.Load()
+            ' What MapControl1_Load prepares for the receive path, and the message toast.
+            PrepareReceivePath(_main)
             GetType(Global.PinPoint.Main).GetField("_messageToast", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(_main, New MessageToastForm())
         End Sub
 
@@ -43,6 +34,22 @@ Namespace PinPoint.Tests
             Global.PinPoint.Main._mySpeed = 0
             PinPointSettings.Default.aprsMyCallsign = _savedCallsign
             _main.Dispose()
+        End Sub
+
+        ''' <summary>
+        ''' What MapControl1_Load prepares for the receive path: the station layer, the symbol list,
+        ''' the Last Heard sections and filter, and the packet filter.
+        ''' </summary>
+        Friend Shared Sub PrepareReceivePath(mainForm As Global.PinPoint.Main)
+            Global.PinPoint.Main.iconOverlay = New GMapOverlay("iconOverlay")
+            mainForm.symbolList = New ImageList()
+            Dim tree As TreeView = PinPointForms.Forms.LastHeard.TreeView1
+            Dim parents = CType(GetType(Global.PinPoint.Main).GetField("_treeParents", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(mainForm), Dictionary(Of String, TreeNode))
+            For Each key As String In {"REP:POS", "TCP:POS", "REP:MSC", "TCP:MSC", "REP:WTR", "TCP:WTR", "ERR"}
+                parents(key) = tree.Nodes.Find(key, True)(0)
+            Next
+            mainForm._lastHeardFilter = New LastHeardFilterController(tree, parents, mainForm._treeNodeCache)
+            PacketFilterService.Load()
         End Sub
 
         Private Function Field(name As String) As Object

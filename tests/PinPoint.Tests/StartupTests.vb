@@ -74,7 +74,7 @@ Namespace PinPoint.Tests
         End Function
 
         ' The program's UI thread is STA; the default form instances belong to the thread that asks.
-        Private Shared Sub RunOnUiThread(body As Action)
+        Friend Shared Sub RunOnUiThread(body As Action)
             Dim failure As ExceptionDispatchInfo = Nothing
             Dim uiThread As New Thread(
                 Sub()
@@ -86,7 +86,7 @@ Namespace PinPoint.Tests
                 End Sub) With {.IsBackground = True}
             uiThread.SetApartmentState(ApartmentState.STA)
             uiThread.Start()
-            Assert.True(uiThread.Join(TimeSpan.FromMinutes(3)), "the start did not finish")
+            Assert.True(uiThread.Join(TimeSpan.FromMinutes(3)), "the UI thread did not finish")
             failure?.Throw()
         End Sub
 

@@ -4,7 +4,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
-Imports System.Runtime.ExceptionServices
 Imports System.Text
 Imports System.Threading
 Imports System.Windows.Forms
@@ -146,7 +145,7 @@ Namespace PinPoint.Tests
             Dim uiContextField As FieldInfo = GetType(EventsList).GetField("_uiContext", BindingFlags.NonPublic Or BindingFlags.Static)
             Dim saved As Object() = {uiThreadField.GetValue(Nothing), uiContextField.GetValue(Nothing)}
             Try
-                RunOnOwnUiThread(
+                StartupTests.RunOnUiThread(
                     Sub()
                         Dim mainForm As Main = PinPointForms.Forms.Main
                         Dim events As EventsList = PinPointForms.Forms.EventsList
@@ -316,23 +315,6 @@ Namespace PinPoint.Tests
                 settings.logEnabled = saved(1)
                 mainForm.Dispose()
             End Try
-        End Sub
-
-        ' The program's UI thread is STA; the default form instances belong to the thread that asks.
-        Private Shared Sub RunOnOwnUiThread(body As Action)
-            Dim failure As ExceptionDispatchInfo = Nothing
-            Dim uiThread As New Thread(
-                Sub()
-                    Try
-                        body()
-                    Catch ex As Exception
-                        failure = ExceptionDispatchInfo.Capture(ex)
-                    End Try
-                End Sub) With {.IsBackground = True}
-            uiThread.SetApartmentState(ApartmentState.STA)
-            uiThread.Start()
-            Assert.True(uiThread.Join(TimeSpan.FromSeconds(30)), "the UI thread did not finish")
-            failure?.Throw()
         End Sub
 
     End Class

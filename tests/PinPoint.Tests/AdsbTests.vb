@@ -193,20 +193,9 @@ Namespace PinPoint.Tests
         Public Sub AircraftSentToAprsGoesOutAsAnObjectAndStopSendsItsKill()
             Dim settings As PinPointSettings = PinPointSettings.Default
             Dim saved As Object() = {settings.aprsMyCallsign, settings.adsbAprsAllowed, settings.adsbAprsChannelsChosen, settings.adsbAprsSendAprsIs, TncSettings.AprsIsSendObjects}
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            Dim client As New TcpClient()
-            client.Connect(IPAddress.Loopback, CType(listener.LocalEndpoint, IPEndPoint).Port)
-            Dim server As TcpClient = listener.AcceptTcpClient()
-            listener.Stop()
-            server.ReceiveTimeout = 5000
+            Dim server As TcpClient = ReceivePathTests.ConnectFakeAprsIs()
             Dim mainForm As New Main()
             Try
-                Main.APRSISclient = client
-                Main.APRSISstream = client.GetStream()
-                Main._APRSIScontinue = True
-                Main._APRSISConnected = True
-                Main._iGateLoggedIn = True
                 settings.aprsMyCallsign = "K1ME-9"
                 settings.adsbAprsAllowed = True
                 settings.adsbAprsChannelsChosen = True
@@ -241,13 +230,7 @@ Namespace PinPoint.Tests
                 settings.adsbAprsSendAprsIs = saved(3)
                 TncSettings.AprsIsSendObjects = saved(4)
                 settings.Save()
-                Main._APRSIScontinue = False
-                Main._APRSISConnected = False
-                Main._iGateLoggedIn = False
-                Main.APRSISstream = Nothing
-                Main.APRSISclient = Nothing
-                client.Close()
-                server.Close()
+                MessagingTests.DisconnectAprsIs(server)
                 mainForm.Dispose()
             End Try
         End Sub

@@ -46,24 +46,8 @@ Namespace PinPoint.Tests
             Return answer
         End Function
 
-        ' A connected socket pair stands in for a logged-in APRS-IS session; returns the server end.
-        Private Shared Function ConnectAprsIs() As TcpClient
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            Dim client As New TcpClient()
-            client.Connect(IPAddress.Loopback, CType(listener.LocalEndpoint, IPEndPoint).Port)
-            Dim server As TcpClient = listener.AcceptTcpClient()
-            listener.Stop()
-            server.ReceiveTimeout = 5000
-            Main.APRSISclient = client
-            Main.APRSISstream = client.GetStream()
-            Main._APRSIScontinue = True
-            Main._APRSISConnected = True
-            Main._iGateLoggedIn = True
-            Return server
-        End Function
-
-        Private Shared Sub DisconnectAprsIs(server As TcpClient)
+        ' Ends the session ReceivePathTests.ConnectFakeAprsIs stands in for.
+        Friend Shared Sub DisconnectAprsIs(server As TcpClient)
             Main._APRSIScontinue = False
             Main._APRSISConnected = False
             Main._iGateLoggedIn = False
@@ -182,7 +166,7 @@ Namespace PinPoint.Tests
         ' goes out; the bulletin then goes to BLN1 without a message number.
         <Fact>
         Public Sub BulletinGoesOutWithoutANumberAndAnEmptyOneIsRefused()
-            Dim server As TcpClient = ConnectAprsIs()
+            Dim server As TcpClient = ReceivePathTests.ConnectFakeAprsIs()
             Dim mainForm As New Main()
             Dim refusals As New List(Of String)
             Dim answer As Timer = Nothing
@@ -240,7 +224,7 @@ Namespace PinPoint.Tests
             Dim settings As PinPointSettings = PinPointSettings.Default
             Dim saved As Object() = {settings.aprsMyCallsign, settings.ansrvrEnabled, settings.ansrvrGroupsWindowLocation, settings.ansrvrGroupsWindowSize}
             Dim mainForm As Main = PinPointForms.Forms.Main
-            Dim server As TcpClient = ConnectAprsIs()
+            Dim server As TcpClient = ReceivePathTests.ConnectFakeAprsIs()
             Dim groups As AnsrvrGroupsForm = Nothing
             Try
                 settings.aprsMyCallsign = "K1ME-9"

@@ -196,7 +196,7 @@ Namespace PinPoint.Tests
         End Sub
 
         ' A connected socket pair stands in for a logged-in APRS-IS session; returns the server end.
-        Private Shared Function ConnectFakeAprsIs() As TcpClient
+        Friend Shared Function ConnectFakeAprsIs() As TcpClient
             Dim listener As New TcpListener(IPAddress.Loopback, 0)
             listener.Start()
             Dim client As New TcpClient()

@@ -220,9 +220,9 @@ Namespace PinPoint.Tests
         ' J15: View > ANSRVR Groups, Join: ANSRVR is first asked about the group, and "J HOTG" goes
         ' out when it answers. Once joined, a message to the group shows in the group's tab.
         <Fact>
-        Public Sub JoinSendsJoinToAnsrvrAndAGroupMessageLandsInItsGroup()
+        Public Sub JoinSendsJoinToAnsrvrAndAGroupMessageLandsInItsGroupOrItsToast()
             Dim settings As PinPointSettings = PinPointSettings.Default
-            Dim saved As Object() = {settings.aprsMyCallsign, settings.ansrvrEnabled, settings.ansrvrGroupsWindowLocation, settings.ansrvrGroupsWindowSize}
+            Dim saved As Object() = {settings.aprsMyCallsign, settings.ansrvrEnabled, settings.ansrvrGroupsWindowLocation, settings.ansrvrGroupsWindowSize, settings.ansrvrGroupAutoPopUp}
             Dim mainForm As Main = PinPointForms.Forms.Main
             Dim server As TcpClient = ReceivePathTests.ConnectFakeAprsIs()
             Dim groups As AnsrvrGroupsForm = Nothing
@@ -246,8 +246,18 @@ Namespace PinPoint.Tests
                 Dim view As Object = GetType(AnsrvrGroupChatPanel).GetField("_view", Flags).GetValue(page.Controls(0))
                 Dim chat = CType(GetType(MessageThreadView).GetField("_messages", Flags).GetValue(view), List(Of AprsMessage))
                 Assert.Contains(chat, Function(m) m.FromCall = "K1ABC" AndAlso m.Body.EndsWith("Hello group"))
+
+                ' With the window closed, the next group message toasts once with its group in front.
+                groups.Close()
+                settings.ansrvrGroupAutoPopUp = False
+                Dim toastField As FieldInfo = GetType(Main).GetField("_messageToast", Flags)
+                If toastField.GetValue(mainForm) Is Nothing Then toastField.SetValue(mainForm, New MessageToastForm())
+                fromAprsIs("K1ABC>APRS,TCPIP*::K1ME-9   :N:HOTG Second chat")
+                Dim toast As Object = toastField.GetValue(mainForm)
+                Assert.Equal("From K1ABC: HOTG: Second chat", CType(GetType(MessageToastForm).GetField("_lblBody", Flags).GetValue(toast), Label).Text)
             Finally
                 groups?.Close()
+                settings.ansrvrGroupAutoPopUp = saved(4)
                 AnsrvrService.HandleInbound("ANSRVR", "HOTG Does Not Exist")
                 For Each sent In MessageStore.Sent.Where(Function(m) m.ToCall = "ANSRVR").ToList()
                     mainForm.CancelPendingRetry(sent)

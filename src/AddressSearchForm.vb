@@ -155,7 +155,7 @@ Public Class AddressSearchForm
         ' When busy is cleared, the current text is kept, so a message set by SetStatus just
         ' before stays visible.
         lblStatus.Text = If(busy, "Searching…", lblStatus.Text)
-        lblStatus.ForeColor = SystemColors.GrayText
+        If busy Then lblStatus.ForeColor = SystemColors.GrayText
         btnSearch.Enabled = Not busy
         picSpinner.Visible = busy
     End Sub
@@ -302,7 +302,7 @@ Public Class AddressSearchForm
             lstResults.SelectedIndex = 0
             SetStatus(String.Format("{0} result(s) found.", _results.Count), False)
 
-        Catch ex As OperationCanceledException
+        Catch ex As OperationCanceledException When token.IsCancellationRequested
         Catch ex As HttpRequestException
             SetStatus(String.Format("Network error: {0}", ex.Message), True)
         Catch ex As Exception

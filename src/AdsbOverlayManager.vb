@@ -927,10 +927,10 @@ Public NotInheritable Class AdsbOverlayManager
         RepublishViewportIfChanged()
 
         Dim g As Graphics = e.Graphics
-        ' The right and bottom edges are read from the clip bounds before the clip is reset.
+        ' The right and bottom edges are taken from the control's client area.
         ' The pill is centred against the right edge and the legend against the bottom edge.
-        Dim paintRight As Integer = CInt(g.ClipBounds.Right)
-        Dim paintBottom As Integer = CInt(g.ClipBounds.Bottom)
+        Dim paintRight As Integer = _map.ClientSize.Width
+        Dim paintBottom As Integer = _map.ClientSize.Height
 
         ' Restore the transform and clip afterwards - this runs last in
         ' the map control's paint chain.

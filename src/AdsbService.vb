@@ -230,6 +230,9 @@ Public NotInheritable Class AdsbService
         SyncLock _lock
             If _isDisposed OrElse _isRunning Then Return
             _isRunning = True
+            For Each state As SourceState In _states
+                state.IsCancelled = False
+            Next
         End SyncLock
 
         StartStates()

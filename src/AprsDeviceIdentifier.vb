@@ -99,10 +99,11 @@ Friend NotInheritable Class AprsDeviceIdentifier
             If IsExactTocall(tocall) Then
                 If Not _exactTocalls.ContainsKey(tocall) Then _exactTocalls.Add(tocall, device)
             Else
-                ' The group key is everything before the first wildcard character, for example
-                ' "ABC" for the pattern "ABCn*"; IdentifyByTocall finds the group again by cutting
-                ' the address down to the same length.
-                Dim prefix As String = tocall.Substring(0, GetFixedPrefixLength(tocall))
+                ' The group key is everything before the first wildcard character, cut to at most
+                ' MaximumFixedPrefixLength characters, for example "ABC" for the pattern "ABCn*";
+                ' IdentifyByTocall finds the group again by cutting the address down to the same
+                ' length.
+                Dim prefix As String = tocall.Substring(0, Math.Min(MaximumFixedPrefixLength, GetFixedPrefixLength(tocall)))
 
                 Dim entries As List(Of WildcardEntry) = Nothing
                 If Not _wildcardTocalls.TryGetValue(prefix, entries) Then

@@ -2,7 +2,7 @@
 ''' Lightweight popup that announces a new note from the app author.
 ''' The form and its controls are built in code.
 ''' </summary>
-Friend Class AuthorMessageToastForm
+Partial Friend Class AuthorMessageToastForm
     Inherits Form
 
     ''' <summary>

@@ -64,6 +64,8 @@ Public Class CommMonitor
 
                 ' The colour is set before appending so the new entry takes it, then reset so
                 ' later text does not inherit it.
+                CommTextBox.SelectionStart = CommTextBox.TextLength
+                CommTextBox.SelectionLength = 0
                 CommTextBox.SelectionColor = displayColor
                 CommTextBox.AppendText(DateTime.Now.ToString("[HH:mm:ss] ") & message & vbCrLf)
                 CommTextBox.SelectionColor = CommTextBox.ForeColor

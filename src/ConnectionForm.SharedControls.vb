@@ -820,7 +820,7 @@ Send Emergency beacons on this TNC?"
         ' AndAlso short-circuits, so the question is asked only when changing into Emergency from
         ' another status. Re-selecting Emergency while it is already the status asks nothing.
         If selected.Value = MicEStatus.Emergency AndAlso _selectedStatus <> MicEStatus.Emergency AndAlso
-           MsgBox(EmergencyQuestion, MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, "Send Emergency Beacons?") <> MsgBoxResult.Yes Then
+           MsgBox(EmergencyQuestion, MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "Send Emergency Beacons?") <> MsgBoxResult.Yes Then
             ' On any answer but Yes, the list goes back to the previous status. The flag keeps
             ' that change from re-entering this handler, and no SettingsChanged is raised.
             _isFormatLoading = True

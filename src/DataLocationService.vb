@@ -55,6 +55,9 @@ Public NotInheritable Class DataLocationService
     ''' <summary>True once Initialize has worked out which folder the data files live in.</summary>
     Private Shared _isInitialized As Boolean = False
 
+    ''' <summary>True once Initialize has finished, including copying files from a previous data folder.</summary>
+    Private Shared _isReady As Boolean = False
+
     ''' <summary>The folder holding this session's data files (chosen when the program started).</summary>
     Private Shared _dataFolder As String = String.Empty
 
@@ -365,7 +368,7 @@ Public NotInheritable Class DataLocationService
     Private Shared Sub EnsureInitialized()
         ' This first check without the lock keeps every later read of DataFolder cheap once the
         ' folder has been worked out.
-        If _isInitialized Then Return
+        If _isReady Then Return
 
         SyncLock _initLock
             ' check again now that the lock has been acquired, so we don't double-initialise
@@ -405,6 +408,7 @@ Public NotInheritable Class DataLocationService
             ' Copy the data files over from the previous data folder when the chosen folder is in use,
             ' or when the standard Documents folder has been chosen.
             If chosenFolderFound OrElse String.IsNullOrWhiteSpace(My.Settings.dataFolderOverride) Then MigrateDataFiles()
+            _isReady = True
         End SyncLock
 
 

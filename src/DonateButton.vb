@@ -243,6 +243,7 @@ Public Class DonateButton
                 ' The earlier clip is restored before the border, text and focus cue are drawn, so
                 ' they are not limited to the pill interior.
                 g.Clip = previousClip
+                previousClip.Dispose()
 
                 Using borderPen As New Pen(borderColor, 1.0F)
                     g.DrawPath(borderPen, path)

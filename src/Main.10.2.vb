@@ -220,6 +220,7 @@ Partial Public Class Main
     End Sub
 
     Function DeleteStation(callsign As String) As Boolean
+        Dim success As Boolean = False
         ' Remove the icon from the map
         Try
             ' A missing key throws here. The Catch still lets the Last Heard entries below be
@@ -237,6 +238,7 @@ Partial Public Class Main
             End If
             ' The collection entry goes last, so a failure above leaves the station listed.
             stations.Remove(callsign)
+            success = True
         Catch ex As Exception
             functions.Log("DeleteStation: Error removing station from map: " & ex.Message)
         End Try

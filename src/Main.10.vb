@@ -499,11 +499,11 @@ Partial Public Class Main
         saveDialog.Title = "Save an Image File"
         Try
             If saveDialog.ShowDialog() = DialogResult.OK Then
-                Dim mapImage As New Bitmap(MapControl1.Width, MapControl1.Height)
+                Using mapImage As New Bitmap(MapControl1.Width, MapControl1.Height)
                 ' DrawToBitmap captures the control as drawn, using the bitmap's full area.
                 MapControl1.DrawToBitmap(mapImage, New Rectangle(0, 0, mapImage.Width, mapImage.Height))
                 mapImage.Save(saveDialog.FileName, System.Drawing.Imaging.ImageFormat.Png)
-                mapImage.Dispose()
+                End Using
             End If
         Catch ex As Exception
             log("!!Error in SaveCurrentMapAsImage: " & ex.Message)

@@ -488,9 +488,9 @@ Partial Public Class Main
                 If lineLength < 5 Then Exit Sub
 
                 Dim g As Graphics = e.Graphics
-                ' This is read while the paint clip is still set, so it is the bottom of the area
+                ' This is the bottom of the whole map control, whatever area is
                 ' being repainted.
-                Dim bottomEdge As Integer = CInt(g.ClipBounds.Bottom)
+                Dim bottomEdge As Integer = MapControl1.ClientSize.Height
 
                 ' Drop the current transform and clip while drawing the scale,
                 ' then restore them afterwards.
@@ -577,9 +577,11 @@ Partial Public Class Main
         Log("ImportMapCacheToolStripMenuItem_Click: Import " & dlg.FileName)
         If dlg.ShowDialog() = DialogResult.OK Then
             Try
-                Dim gmdbfile = System.IO.File.ReadAllText(dlg.FileName)
+                Dim gmdbfile = dlg.FileName
                 MapControl1.Manager.ImportFromGMDB(gmdbfile)
             Catch ex As Exception
+                Log("!!Error in ImportMapCacheToolStripMenuItem_Click: " & ex.Message)
+                MessageBox.Show("Could not import map cache: " & ex.Message, "Import map cache", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
     End Sub
@@ -624,8 +626,12 @@ Partial Public Class Main
         ' Opens server status link
         Log("serverLinkLabel_Click: Open server status link http://" & _APRSISserverIP & ":" & My.Settings.aprsISstatusPort)
         Try
-            Process.Start("http://" & _APRSISserverIP & ":" & My.Settings.aprsISstatusPort)
+            Process.Start(New ProcessStartInfo() With {
+                .UseShellExecute = True,
+                .FileName = "http://" & _APRSISserverIP & ":" & My.Settings.aprsISstatusPort
+            })
         Catch ex As Exception
+            Log("!!Error in serverLinkLabel_Click: " & ex.Message)
         End Try
     End Sub
 

@@ -109,7 +109,7 @@ Partial Public Class Main
             If gpx.trk IsNot Nothing Then
                 For Each trkCheck In gpx.trk
                     If trkCheck Is Nothing OrElse trkCheck.trkseg Is Nothing OrElse trkCheck.trkseg.Length = 0 Then Continue For
-                    Dim nm As String = If(Not String.IsNullOrWhiteSpace(trkCheck.name), trkCheck.name, "")
+                    Dim nm As String = If(Not String.IsNullOrWhiteSpace(trkCheck.name), trkCheck.name.Trim(), "")
                     If Not trackColorMap.ContainsKey(nm) OrElse Not trackWidthMap.ContainsKey(nm) Then
                         needsStyleDialog = True
                         Exit For
@@ -119,7 +119,7 @@ Partial Public Class Main
             If Not needsStyleDialog AndAlso gpx.rte IsNot Nothing Then
                 For Each rteCheck In gpx.rte
                     If rteCheck Is Nothing OrElse rteCheck.rtept Is Nothing OrElse rteCheck.rtept.Length = 0 Then Continue For
-                    Dim nm As String = If(Not String.IsNullOrWhiteSpace(rteCheck.name), rteCheck.name, "")
+                    Dim nm As String = If(Not String.IsNullOrWhiteSpace(rteCheck.name), rteCheck.name.Trim(), "")
                     If Not trackColorMap.ContainsKey(nm) OrElse Not trackWidthMap.ContainsKey(nm) Then
                         needsStyleDialog = True
                         Exit For
@@ -198,7 +198,6 @@ Partial Public Class Main
                         m.TooltipBorderOpacity = My.Settings.mapTooltipOpacity / 100
                         m.TooltipBorderWidth = 1.0
                         m.TooltipTextColor = My.Settings.mapTooltipFontColor
-                        m.ToolTipMode = My.Settings.mapToolTipMode
                         m.TooltipLeaderLine = True
                         m.TooltipLeaderLineWidth = 1.0
                         ' The leader line is anchored at the icon's centre: with a 32-pixel icon
@@ -241,7 +240,7 @@ Partial Public Class Main
                             ' The fallback number comes from the tracks imported so far, e.g. an
                             ' unnamed track that is the third one drawn becomes "Track 3"; tracks
                             ' dropped for having too few points don't advance it.
-                            Dim bestTrackName As String = If(String.IsNullOrWhiteSpace(trkObj.name), "Track " & (tracksImported + 1).ToString, trkObj.name)
+                            Dim bestTrackName As String = If(String.IsNullOrWhiteSpace(trkObj.name), "Track " & (tracksImported + 1).ToString, trkObj.name.Trim())
                             Dim trkOpacityPct As Integer
                             ' Each style value is looked up on its own, so a track with a colour
                             ' in the file but no width takes the file colour and the chosen width.
@@ -285,7 +284,7 @@ Partial Public Class Main
                         If coords.Count >= 2 Then
                             ' Route numbering is separate from track numbering, so an unnamed
                             ' first route is "Route 1" even after several tracks.
-                            Dim bestRouteName As String = If(Not String.IsNullOrWhiteSpace(rteObj.name), rteObj.name, "Route " & (routesImported + 1).ToString)
+                            Dim bestRouteName As String = If(Not String.IsNullOrWhiteSpace(rteObj.name), rteObj.name.Trim(), "Route " & (routesImported + 1).ToString)
                             Dim rteOpacityPct As Integer
                             If Not trackOpacityMap.TryGetValue(bestRouteName, rteOpacityPct) Then rteOpacityPct = chosenStyle.Opacity
                             ' Same opacity scaling as for tracks, e.g. 30 percent gives 76.5,

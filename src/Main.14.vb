@@ -108,7 +108,7 @@ Partial Public Class Main
             ' The worker blocks for at most AprsIsConnectTimeoutMs. If the connect is still
             ' pending after that, it is treated as a failure through the catch below.
             If Not connectTask.Wait(AprsIsConnectTimeoutMs) Then
-                Throw New TimeoutException("No answer from " & serverName & " within " & WeatherSendFailuresBeforeReporting.ToString(CultureInfo.InvariantCulture) & " seconds")
+                Throw New TimeoutException("No answer from " & serverName & " within " & (AprsIsConnectTimeoutMs \ 1000).ToString(CultureInfo.InvariantCulture) & " seconds")
             End If
             stream = client.GetStream
             If Not stream.CanWrite Then
@@ -296,7 +296,7 @@ Partial Public Class Main
                     Dim receiveByte As Integer = APRSISstream.Read(readBytes, 0, readBytes.Length)
                     For i As Integer = 0 To receiveByte - 1
                         Dim receivedByte As Byte = readBytes(i)
-                        If receivedByte = WeatherSendFailuresBeforeReporting Then
+                        If receivedByte = 10 Then
                             ' End of line: decode whatever was buffered
                             Dim rawPacketBytes As Byte() = lineBytes.ToArray()
                             ' The same bytes are decoded twice and carriage returns are removed
@@ -683,7 +683,7 @@ Partial Public Class Main
             Dim unitText As String = If(_metric, "km", "mi")
 
             ' Pick the largest nice round distance that still fits the maximum bar width.
-            Dim niceDistances() As Double = {0.1, 0.2, 0.5, 1, 2, 5, 10, 20, 50, 100, 200, MaximumPlausibleSpeedKmh, 1000, 2000, 5000}
+            Dim niceDistances() As Double = {0.1, 0.2, 0.5, 1, 2, 5, 10, 20, 50, 100, 200, 500, 1000, 2000, 5000}
             Dim barDistance As Double = niceDistances(0)
             For Each candidate As Double In niceDistances
                 ' The loop keeps the last candidate that is not larger than the measured distance.
@@ -698,8 +698,8 @@ Partial Public Class Main
             If barWidthPixels < 5 Then Exit Sub
 
             Dim g As Graphics = e.Graphics
-            ' The bottom edge is read while the map's transform and clip are still active.
-            Dim bottomY As Integer = CType(g.ClipBounds.Bottom, Integer)
+            ' The bottom edge of the whole map control, whatever area is being repainted.
+            Dim bottomY As Integer = MapControl1.ClientSize.Height
 
             ' Temporarily step outside the map's render transform and clip so the
             ' label and the bar can be drawn on a crisp, unclipped surface.
@@ -780,14 +780,16 @@ Partial Public Class Main
             .FilterIndex = 1,
             .RestoreDirectory = True
         }
-        ' Any failure while reading or importing ends the handler without a message or log entry.
+        ' Any failure while importing is logged and reported before the handler ends.
         If fileDialog.ShowDialog() = DialogResult.OK Then
             Log("ImportMapCacheToolStripMenuItem_Click: Import " & fileDialog.FileName)
             Try
                 Dim file As String
-                file = System.IO.File.ReadAllText(fileDialog.FileName)
+                file = fileDialog.FileName
                 MapControl1.Manager.ImportFromGMDB(file)
             Catch ex As Exception
+                Log("!!Error in ImportMapCacheToolStripMenuItem_Click: " & ex.Message)
+                EventsList.Write("Could not import map cache file " & fileDialog.FileName & ": " & ex.Message, EventSeverity.Error)
                 Exit Sub
             End Try
         End If

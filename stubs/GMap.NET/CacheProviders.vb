@@ -9,8 +9,7 @@ Namespace Global.GMap.NET.CacheProviders
     ''' <summary>
     ''' Tiles in one text file, GtileCache\&lt;language&gt;\Data.gmdb: a header line, then one line
     ''' per stored tile, "key ticks base64", appended as tiles arrive (a later line for the same key
-    ''' wins). An index of where each tile's data starts is read once and kept in memory. Being text,
-    ''' an exported file survives File.ReadAllText, which is how the program hands it to ImportFromGMDB.
+    ''' wins). An index of where each tile's data starts is read once and kept in memory.
     ''' Safe on any thread.
     ''' </summary>
     Public Class SQLitePureImageCache

@@ -235,11 +235,11 @@ Namespace Global.GMap.NET
         End Function
 
         ''' <summary>
-        ''' Adds the tiles of a cache export (the text of a .gmdb file in the stand-in's own format)
-        ''' to the primary cache. False when the text is not such a cache.
+        ''' Adds the tiles of a cache export (a .gmdb file in the stand-in's own format, named by its
+        ''' path) to the primary cache. False when the file is not such a cache.
         ''' </summary>
         Public Function ImportFromGMDB(file As String) As Boolean
-            Return PrimaryCache.ImportText(file)
+            Return PrimaryCache.ImportText(System.IO.File.ReadAllText(file))
         End Function
 
         ''' <summary>

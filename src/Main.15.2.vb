@@ -242,7 +242,7 @@ Partial Public Class Main
         marker.TooltipBorderWidth = 1.0F
         marker.TooltipTextColor = My.Settings.mapTooltipFontColor
 
-        marker.ToolTipMode = My.Settings.mapToolTipMode
+        marker.ToolTipMode = My.Settings.mapGPXWaypointText
         marker.TooltipLeaderLine = True
         marker.TooltipLeaderLineWidth = 1.0F
         ' The offset is half the icon size, which puts the anchor at the icon centre (a 24-pixel

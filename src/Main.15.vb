@@ -391,6 +391,8 @@ Partial Public Class Main
                 Return
             End If
 
+            If isServerMessage Then Return
+
             ' The group name is put in front of the text, so group "NET" with message "hello"
             ' toasts as "NET: hello". The group is also passed on with the toast.
             ShowMessageToast(fromCallsign, If(groupName <> String.Empty, groupName & ": ", "") & message,

@@ -228,11 +228,10 @@ Partial Public Class Main
             ' a kill always goes out, so that things like a mute do not leave an object behind on
             ' the map.
             If Not report.IsKill AndAlso Not relaySettings.IsAllowed Then Exit Sub
-            ' The comparison is exact, so any other call sign, even a blank one, passes this
-            ' check.
-            If My.Settings.aprsMyCallsign = "NØCALL" Then
+            ' A blank call sign, or the placeholder exactly, stops the report here.
+            If String.IsNullOrWhiteSpace(My.Settings.aprsMyCallsign) OrElse My.Settings.aprsMyCallsign = "NØCALL" Then
                 ' no genuine call sign set, so nothing should go out.
-                functions.Log("OnAdsbAprsObjectReady: not sent, the call sign is still the placeholder")
+                functions.Log("OnAdsbAprsObjectReady: not sent, the call sign is blank or still the placeholder")
                 Exit Sub
             End If
             Dim destinations As List(Of BeaconDestination) = relaySettings.GetDestinations(IsTncConnectedFor(1), IsTncConnectedFor(2))
@@ -677,6 +676,7 @@ Partial Public Class Main
                 AddHandler _adsbList.ForgetRequested, AddressOf OnAdsbListForgetRequested
                 ' Changes to the stored aircraft lists redraw the window through
                 ' OnAdsbListsChanged.
+                RemoveHandler _adsbLists.Changed, AddressOf OnAdsbListsChanged
                 AddHandler _adsbLists.Changed, AddressOf OnAdsbListsChanged
             End If
 

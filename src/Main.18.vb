@@ -665,7 +665,6 @@ Partial Public Class Main
         marker.TooltipBorderOpacity = CType(My.Settings.mapTooltipOpacity / 100, Single)
         marker.TooltipBorderWidth = 1.0F
         marker.TooltipTextColor = CType(My.Settings.mapTooltipFontColor, Color)
-        marker.ToolTipMode = CType(My.Settings.mapToolTipMode, MarkerTooltipMode)
         marker.TooltipLeaderLine = True
         marker.TooltipLeaderLineWidth = 1.0F
         ' Anchors the leader line at the centre of the icon, half the configured icon size on each

@@ -30,7 +30,7 @@ Partial Public Class Main
         End If
 
 
-        AgwpeClient.RequestConnectedStationsAsync()
+        Await AgwpeClient.RequestConnectedStationsAsync()
 
     End Sub
 

@@ -58,7 +58,7 @@ Partial Public Class Main
             GoTo waypoint
         End If
 
-        If contextMenuMarker.Tag.ToString().StartsWith("tracklabel:", StringComparison.Ordinal) Then
+        If If(contextMenuMarker.Tag?.ToString(), "").StartsWith("tracklabel:", StringComparison.Ordinal) Then
             GoTo waypoint  ' treat track labels the same as waypoint markers
         End If
 

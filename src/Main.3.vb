@@ -95,6 +95,7 @@ Partial Public Class Main
                     EndPinpoint()
                 Else
                 End If
+                optionsForm.Dispose()
             Case Keys.F3
                 ' F3, F4 and F5 open the message editor prefilled with our callsign, an addressee,
                 ' placeholder text and the current _messageNumber; F3 uses the WRITEBULLETIN mode
@@ -798,6 +799,7 @@ Partial Public Class Main
             EndPinpoint()
         Else
         End If
+        optionsForm.Dispose()
         ' Refresh the author messages view.
         RefreshAuthorMessagesView()
     End Sub

@@ -612,8 +612,8 @@ Partial Public Class Main
         Log("FinishMeasureDistance: Measurement ended")
         _isMeasuringDistance = False
         _measureDistanceText = ""
-        ' The first marker click after measurement ends is ignored once.
-        _suppressNextMarkerClick = True
+        ' When measurement ends with a click on a marker, that marker click is ignored once.
+        If MapControl1.IsMouseOverMarker Then _suppressNextMarkerClick = True
         If _measureLiveRoute IsNot Nothing Then
             routesOverlay.Routes.Remove(_measureLiveRoute)
             _measureLiveRoute.Stroke?.Dispose()

@@ -280,7 +280,11 @@ Partial Public Class Main
         If Not firstSighting Then
             ' Then this is not the first time we have seen this one
             ' Save, then remove the existing map marker ( but use the old values in the new marker)
-            lastPosition = stationReport.symbol.Position
+            If stationReport.symbol IsNot Nothing Then
+                lastPosition = stationReport.symbol.Position
+            Else
+                lastPosition = New PointLatLng(stationReport.latitude, stationReport.longitude)
+            End If
             oldTrackingPolygons = stationReport.trackingPolygons
 
 

@@ -75,9 +75,9 @@ Partial Public Class Main
     Private Sub LoadSimulationToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles LoadSimulationToolStripMenuItem.Click
 
         Dim lcSimFile As String
-        Dim lcSavedMute As Boolean
+        Dim lcSavedMute As Boolean = _mute
         Dim lcSavedLines As Integer
-        Dim simFile As StreamReader
+        Dim simFile As StreamReader = Nothing
         Dim simLine As String = ""
         Dim lcContinue As Boolean
         Dim simLineCounter As Integer = 0
@@ -145,6 +145,11 @@ Partial Public Class Main
                 _mute = lcSavedMute
             End If
         Catch ex As Exception
+            If simFile IsNot Nothing Then
+                simFile.Close()
+                stopSimulation.Hide()
+            End If
+            _mute = lcSavedMute
             Log("!!Error in loadSimulationToolStripMenuItem_Click: " + ex.Message + ". Line= " + simLine)
         End Try
 

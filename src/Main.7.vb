@@ -52,7 +52,7 @@ Partial Public Class Main
                 Case 2
                     _GPSSerialPort.StopBits = StopBits.Two
                 Case 0
-                    _GPSSerialPort.StopBits = StopBits.None
+                    _GPSSerialPort.StopBits = StopBits.One
             End Select
             Select Case My.Settings.gpsFlowControl
                 Case "XonXoff"

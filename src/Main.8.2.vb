@@ -350,19 +350,20 @@ Partial Public Class Main
 
 
     Private Sub SaveCurrentMapAsImageToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SaveCurrentMapAsImageToolStripMenuItem.Click
-        Dim sfd As New SaveFileDialog()
+        Using sfd As New SaveFileDialog()
         sfd.Filter = "PNG (*.png)|*.png"
         sfd.Title = "Save an Image File"
 
         Try
             If sfd.ShowDialog() = DialogResult.OK Then
-                Dim bMap As New Bitmap(MapControl1.Width, MapControl1.Height)
+                Using bMap As New Bitmap(MapControl1.Width, MapControl1.Height)
                 MapControl1.DrawToBitmap(bMap, New System.Drawing.Rectangle(0, 0, bMap.Width, bMap.Height))
                 bMap.Save(sfd.FileName, System.Drawing.Imaging.ImageFormat.Png)
-                bMap.Dispose()
+                End Using
             End If
         Catch ex As Exception
             functions.Log("!!Error in SaveCurrentMapAsImage: " & ex.Message)
         End Try
+        End Using
     End Sub
 End Class

@@ -136,23 +136,23 @@ Partial Public Class Main
             Call getCourseAndDistance(_myLatitude, _myLongitude, _myAltitude, latitude, longitude, tempAltitude, relativeCourse, relativeRange)
             ' Separate compass designations to allow separate color selection on the map
             Select Case relativeCourse
-                Case 338 To 360
+                Case Is >= 337.5
                     colorRelDist = "7C22"       ' 12 o'clock
-                Case 0 To 22
+                Case Is < 22.5
                     colorRelDist = "7C22"       ' 12 o'clock
-                Case 23 To 67
+                Case Is < 67.5
                     colorRelDist = "7C26"       ' 1:30 o'clock
-                Case 68 To 112
+                Case Is < 112.5
                     colorRelDist = "7C21"       ' 3 o'clock
-                Case 113 To 157
+                Case Is < 157.5
                     colorRelDist = "7C25"       ' 4:30 o'clock
-                Case 158 To 202
+                Case Is < 202.5
                     colorRelDist = "7C23"       ' 6 o'clock
-                Case 203 To 247
+                Case Is < 247.5
                     colorRelDist = "7C27"       ' 7:30 o'clock
-                Case 248 To 292
+                Case Is < 292.5
                     colorRelDist = "7C24"       ' 9 o'clock
-                Case 293 To 337
+                Case Else
                     colorRelDist = "7C28"       ' 10:30 o'clock
             End Select
         End If
@@ -685,8 +685,11 @@ Partial Public Class Main
         ' Each item is removed from the menu before it is disposed, so the menu never holds a
         ' disposed item.
         For Each menuItem As ToolStripMenuItem In _stationMenuExtraItems
+            Dim itemFont As Font = menuItem.Font
             ContextMenuStrip1.Items.Remove(menuItem)
             menuItem.Dispose()
+            ' Link items own an underlined font of their own; the shared menu font is kept.
+            If itemFont IsNot Nothing AndAlso itemFont IsNot LastheardToolStripMenuItem.Font AndAlso itemFont.Underline Then itemFont.Dispose()
         Next
         ' Clearing resets the count that ShowStationWeatherInMenu adds to its insert position on
         ' the next opening.

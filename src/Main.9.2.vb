@@ -114,7 +114,7 @@ Partial Public Class Main
                         ' These are the same conditions the import loop uses to skip a track, so
                         ' empty tracks never bring up the dialog.
                         If t IsNot Nothing AndAlso t.trkseg IsNot Nothing AndAlso t.trkseg.Length > 0 Then
-                            Dim tName As String = If(Not String.IsNullOrWhiteSpace(t.name), t.name, "")
+                            Dim tName As String = If(Not String.IsNullOrWhiteSpace(t.name), t.name.Trim, "")
                             ' A track counts as styled only when both colour and width were saved.
                             ' An unnamed one keys on "", which is never stored, so it always
                             ' brings up the dialog.
@@ -127,7 +127,7 @@ Partial Public Class Main
                 If Not needsStyleDialog AndAlso gpx.rte IsNot Nothing Then
                     For Each rt In gpx.rte
                         If rt IsNot Nothing AndAlso rt.rtept IsNot Nothing AndAlso rt.rtept.Length > 0 Then
-                            Dim rName As String = If(Not String.IsNullOrWhiteSpace(rt.name), rt.name, "")
+                            Dim rName As String = If(Not String.IsNullOrWhiteSpace(rt.name), rt.name.Trim, "")
                             If Not importedRouteColours.ContainsKey(rName) OrElse Not importedRouteWidths.ContainsKey(rName) Then
                                 needsStyleDialog = True : Exit For
                             End If
@@ -187,7 +187,7 @@ Partial Public Class Main
                         importedMarker.TooltipBorderOpacity = My.Settings.mapTooltipOpacity / 100
                         importedMarker.TooltipBorderWidth = 1
                         importedMarker.TooltipTextColor = My.Settings.mapTooltipFontColor
-                        importedMarker.ToolTipMode = My.Settings.mapToolTipMode
+                        importedMarker.ToolTipMode = CType(My.Settings.mapGPXWaypointText, MarkerTooltipMode)
                         importedMarker.TooltipLeaderLine = True
                         importedMarker.TooltipLeaderLineWidth = 1
                         ' This centres the leader line on the icon, e.g. 32 pixels gives an offset
@@ -228,12 +228,12 @@ Partial Public Class Main
                         ' 128.
                         Dim trackAlpha As Integer = Math.Min(255, Math.Max(0, CInt(importedTrackStyle.Opacity * 2.55)))
                         ' A saved colour overrides the dialog or default colour.
-                        Dim trackColor As Color = If(Not importedRouteColours.TryGetValue(trackName, CType(Nothing, Color)),
-                       importedTrackStyle.Color, importedRouteColours(trackName))
+                        Dim trackColor As Color = If(Not importedRouteColours.TryGetValue(trackName.Trim, CType(Nothing, Color)),
+                       importedTrackStyle.Color, importedRouteColours(trackName.Trim))
 
                         ' A saved width overrides the dialog or default width.
-                        Dim trackWidth As Single = If(Not importedRouteWidths.TryGetValue(trackName, 0.0F),
-                        importedTrackStyle.Width, importedRouteWidths(trackName))
+                        Dim trackWidth As Single = If(Not importedRouteWidths.TryGetValue(trackName.Trim, 0.0F),
+                        importedTrackStyle.Width, importedRouteWidths(trackName.Trim))
 
                         Dim importedRoute As New GMapRoute(trackPoints, trackName) With {.Stroke = New Pen(Color.FromArgb(trackAlpha, trackColor)) With {.Width = trackWidth}, .IsHitTestVisible = True}
 
@@ -259,11 +259,11 @@ Partial Public Class Main
                         ' Unnamed routes are numbered by routes actually imported, e.g. "Route 3".
                         Dim routeName As String = If(Not String.IsNullOrWhiteSpace(rte.name), rte.name, "Route " & (routeCount + 1).ToString)
                         Dim routeAlpha As Integer = Math.Min(255, Math.Max(0, CInt(importedTrackStyle.Opacity * 2.55)))
-                        Dim routeColor As Color = If(Not importedRouteColours.TryGetValue(routeName, CType(Nothing, Color)),
-                       importedTrackStyle.Color, importedRouteColours(routeName))
+                        Dim routeColor As Color = If(Not importedRouteColours.TryGetValue(routeName.Trim, CType(Nothing, Color)),
+                       importedTrackStyle.Color, importedRouteColours(routeName.Trim))
 
-                        Dim routeWidth As Single = If(Not importedRouteWidths.TryGetValue(routeName, 0.0F),
-                        importedTrackStyle.Width, importedRouteWidths(routeName))
+                        Dim routeWidth As Single = If(Not importedRouteWidths.TryGetValue(routeName.Trim, 0.0F),
+                        importedTrackStyle.Width, importedRouteWidths(routeName.Trim))
 
                         Dim importedRoute As New GMapRoute(routePoints, routeName) With {.Stroke = New Pen(Color.FromArgb(routeAlpha, routeColor)) With {.Width = routeWidth}, .IsHitTestVisible = True}
 

@@ -153,9 +153,9 @@ Partial Public Class Main
     ''' </summary>
     Private Shared Function IsSpeedLimitExempt(callsign As String) As Boolean
         If String.IsNullOrEmpty(callsign) Then Return False
-        ' Replaces a slashed Ø with the digit 0 and upper-cases, so "rsØiss" and "RS0ISS" compare
-        ' equal.
-        Dim normalized As String = callsign.Replace("Ø"c, "0"c).ToUpperInvariant()
+        ' Upper-cases and then replaces a slashed Ø with the digit 0, so "rsøiss" and "RS0ISS"
+        ' compare equal.
+        Dim normalized As String = callsign.ToUpperInvariant().Replace("Ø"c, "0"c)
         Dim dashIndex As Integer = normalized.IndexOf("-"c)
         ' Drops any SSID suffix, so "RS0ISS-4" is matched as "RS0ISS".
         If dashIndex >= 0 Then normalized = normalized.Substring(0, dashIndex)
@@ -302,8 +302,8 @@ Partial Public Class Main
         ' Reject garbage position updates whose implied travel speed is above the
         ' maximum plausible speed (with the Space Station exempt).
         If Not newStation Then
-            ' Speed is measured from the last time the station was heard, including after a
-            ' rejected report, to the stored position, which a rejection never changes.
+            ' Speed is measured from the last accepted report to the stored position, neither of
+            ' which a rejection changes.
             Dim elapsedSeconds As Double = (DateTime.Now - currentStationr.lastHeard).TotalSeconds
             Dim movedKm As Double = ComputeGreatCircleDistanceKm(currentStationr.latitude, currentStationr.longitude, latitude, longitude)
 
@@ -324,11 +324,10 @@ Partial Public Class Main
                 End If
             End If
 
-            ' A rejected report still refreshes lastHeard, the comment, the TNC number and the
-            ' emergency flag. Only the position and marker stay as they were.
+            ' A rejected report still refreshes the comment, the TNC number and the emergency
+            ' flag. The position, lastHeard and marker stay as they were.
             If shouldRejectPosition Then
                 log("Rate limit: Rejected position update for " & callsign & " — " & rejectionReason & ". Old: " & currentStationr.latitude.ToString("F5") & "," & currentStationr.longitude.ToString("F5") & " Rejected: " & latitude.ToString("F5") & "," & longitude.ToString("F5"))
-                currentStationr.lastHeard = DateTime.Now
                 currentStationr.comment = stationComment
                 If tncNumber > 0 Then currentStationr.tncNumber = tncNumber
                 Dim emergencyChanged As Boolean = currentStationr.isEmergency <> isEmergency
@@ -364,7 +363,7 @@ Partial Public Class Main
         'Station already exists - get it's current tracking information, then remove the existing station marker and tracking polygon
         If Not newStation Then
             ' The old marker's position becomes the start of the newest track segment drawn below.
-            previousPosition = currentStationr.symbol.Position
+            previousPosition = If(currentStationr.symbol IsNot Nothing, currentStationr.symbol.Position, New PointLatLng(currentStationr.latitude, currentStationr.longitude))
             trackingPolygonsStations = currentStationr.trackingPolygons
             stationColor = currentStationr.trackingColor
             ' The old marker and its tracking polygons leave the overlay and their resources are
@@ -704,7 +703,7 @@ Partial Public Class Main
             myMarker.ToolTipText = BuildMyPositionToolTip()
             myMarker.ToolTipMode = MarkerTooltipMode.OnMouseOver
         Catch ex As Exception
-
+            log("!!Error in mapMyStation. Could not create my station icon: " & ex.Message)
         End Try
     End Sub
 

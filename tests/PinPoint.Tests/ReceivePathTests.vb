@@ -110,6 +110,21 @@ Namespace PinPoint.Tests
             Assert.Contains("Text: Help", lines)
         End Sub
 
+        ' A report beyond the speed limit is dropped; the next one is measured from the last accepted report, an hour ago.
+        <Fact>
+        Public Sub AnImplausibleJumpDoesNotHoldBackTheNextPlausiblePosition()
+            _main.processSerialDataWorker("K1CAR>APRS:!4903.50N/07201.75W>")
+            Dim report = Station("K1CAR")
+            report.lastHeard = DateTime.Now.AddHours(-1)
+            Global.PinPoint.Main.stations.Remove("K1CAR")
+            Global.PinPoint.Main.stations.Add(report, "K1CAR")
+
+            _main.processSerialDataWorker("K1CAR>APRS:!4003.50N/07201.75W>")
+            Assert.Equal(49.0583, Station("K1CAR").latitude, 3)
+            _main.processSerialDataWorker("K1CAR>APRS:!4953.50N/07201.75W>")
+            Assert.Equal(49.8917, Station("K1CAR").latitude, 3)
+        End Sub
+
         <Fact>
         Public Sub ObjectAppearsAndItsKillRemovesIt()
             FromAprsIs("K1OBJ>APRS,TCPIP*:;LEADER   *092345z4903.50N/07201.75W>088/036")

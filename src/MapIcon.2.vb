@@ -283,7 +283,7 @@ Public Class MapIcon
 
         Private Shared Sub DrawLeaderLine(g As Graphics, o As MapIcon, rect As Rectangle,
                                           radius As Single, flipH As Boolean, flipV As Boolean)
-            ' Treated as at least 1 px, so a Badge radius of 0 still gives a usable corner.
+            ' Treated as at least 1 px, so a radius of 0 still gives a usable corner.
             Dim rInt = CInt(Math.Max(1.0F, radius))
 
             Dim boxEnd As Point
@@ -369,8 +369,8 @@ Public Class MapIcon
         End Sub
 
         Private Shared Function ComputeRadius(o As MapIcon, boxHeight As Integer) As Single
-            ' Badge corners come from the box height in BuildBoxPath, so no radius is needed here.
-            If o.TooltipStyle = TooltipStyle.Badge Then Return 0.0F
+            ' Badge corners are half the box height, matching the pill shape built in BuildBoxPath.
+            If o.TooltipStyle = TooltipStyle.Badge Then Return boxHeight / 2.0F
             If o.TooltipCornerRadius > 0.0F Then Return o.TooltipCornerRadius
             ' For example, if GetHeight returns 16, ceiling(7.2) = 8, unless half the box height
             ' is smaller.

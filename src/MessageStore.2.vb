@@ -20,6 +20,9 @@ Public NotInheritable Class MessageStore
     Public Shared ReadOnly Deleted  As New List(Of AprsMessage)
     Public Shared ReadOnly Bulletins As New List(Of AprsMessage)
 
+    ' Set when the existing file could not be read, so it is copied aside before the first write.
+    Private Shared loadFailed As Boolean
+
     Public Shared Function GetFilePath() As String
         ' Personal is the user's Documents folder.
         Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), FileName)
@@ -46,7 +49,9 @@ Public NotInheritable Class MessageStore
             Deleted.Clear()    : Deleted.AddRange(d.Deleted)
             Bulletins.Clear()  : Bulletins.AddRange(d.Bulletins)
         Catch ex As Exception
-            ' Corrupt file — start fresh
+            ' Corrupt file — start fresh, keeping a copy of it before it is next overwritten
+            loadFailed = True
+            functions.Log("!!MessageStore.Load failed: " & ex.Message)
         End Try
     End Sub
 
@@ -96,9 +101,13 @@ Public NotInheritable Class MessageStore
                 .Bulletins = New List(Of AprsMessage)(Bulletins)
             }
             Dim json = JsonConvert.SerializeObject(d, Formatting.Indented)
+            If loadFailed Then
+                If File.Exists(GetFilePath()) Then File.Copy(GetFilePath(), GetFilePath() & ".bak", True)
+                loadFailed = False
+            End If
             File.WriteAllText(GetFilePath(), json, System.Text.Encoding.UTF8)
         Catch ex As Exception
-
+            functions.Log("!!MessageStore.WriteFile failed: " & ex.Message)
         End Try
     End Sub
 

@@ -56,7 +56,7 @@ Partial Public Class Options
                 Dim confirmResponse As MsgBoxResult = MsgBox("The GPS and " & tncPanel.TncLabel & " are both set to " & gpsPortName & "." & vbCrLf & vbCrLf &
                        "A COM port can only be used by one device, so whichever connects second will fail. " &
                        "If your TNC passes on GPS data, choose it under ""GPS data comes from"" on the GPS tab instead." & vbCrLf & vbCrLf &
-                       "Save anyway?", vbYesNo + vbCritical + vbQuestion, "COM Port Used Twice")
+                       "Save anyway?", vbYesNo + vbQuestion, "COM Port Used Twice")
 
                 If confirmResponse <> vbYes Then
                     TabControl1.SelectedTab = TabPage3
@@ -78,7 +78,7 @@ Partial Public Class Options
         Dim tnc2Settings As TncSettings = TncSettings.Load(2)
         ' Both TNCs already beaconing in the saved settings means this was confirmed before, so an
         ' unchanged setup is not asked about again on every save.
-        If tnc1Settings.BeaconEnabled AndAlso tnc2Settings.IsInUse AndAlso tnc2Settings.BeaconEnabled Then Return True
+        If tnc1Settings.IsInUse AndAlso tnc1Settings.BeaconEnabled AndAlso tnc2Settings.IsInUse AndAlso tnc2Settings.BeaconEnabled Then Return True
 
         Dim confirmResponse As MsgBoxResult = MsgBox("Are you sure you want to send position beacons on both TNCs?" & vbCrLf & vbCrLf &
                "Every position beacon will be transmitted twice: once on " & Tnc1SettingsPanel.TncLabel & " and once on " & Tnc2SettingsPanel.TncLabel & ".",

@@ -96,7 +96,7 @@ Partial Public Class Options
             If tncPanel.IsTncActive AndAlso Not tncPanel.IsNetworkKissSelected AndAlso String.Equals(tncPanel.SelectedComPortName, gpsPort, StringComparison.OrdinalIgnoreCase) Then
                 Dim userChoice As MsgBoxResult = MsgBox("The GPS and " & tncPanel.TncLabel & " are both set to " & gpsPort & "." & vbCrLf & vbCrLf &
                     "A COM port can only be used by one device, so whichever connects second will fail. If your TNC passes on GPS data, choose it under ""GPS data comes from"" on the GPS tab instead." & vbCrLf & vbCrLf &
-                    "Save anyway?", CType(MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question, MsgBoxStyle), "COM Port Used Twice")
+                    "Save anyway?", CType(MsgBoxStyle.YesNo + MsgBoxStyle.Critical, MsgBoxStyle), "COM Port Used Twice")
                 ' Any answer other than Yes returns to the GPS tab with the GPS port list focused,
                 ' so it can be changed.
                 If Not userChoice = MsgBoxResult.Yes Then
@@ -130,7 +130,7 @@ Partial Public Class Options
         Dim tnc2Settings As TncSettings = TncSettings.Load(2)
         ' When the stored settings already beacon on both TNCs, the user is not asked again on
         ' every save.
-        If (tnc1Settings.BeaconEnabled AndAlso tnc2Settings.IsInUse AndAlso tnc2Settings.BeaconEnabled) Then
+        If (tnc1Settings.IsInUse AndAlso tnc1Settings.BeaconEnabled AndAlso tnc2Settings.IsInUse AndAlso tnc2Settings.BeaconEnabled) Then
             Return True
         End If
 

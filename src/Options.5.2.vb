@@ -109,8 +109,11 @@ Partial Public Class Options
 #Region "Map Settings Window Methods"
 
     Private Sub Button1_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Main.MapControl1.Manager.OptimizeMapDb(Nothing)
-        MessageBox.Show("Cache database optimized.", "Done", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        If Main.MapControl1.Manager.OptimizeMapDb(Nothing) Then
+            MessageBox.Show("Cache database optimized.", "Done", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Else
+            MessageBox.Show("The cache database could not be optimized right now.", "Optimize Cache", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End If
     End Sub
 
     Private Sub btnPurgeCache_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) _

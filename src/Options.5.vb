@@ -642,6 +642,7 @@ Partial Public Class Options
     ''' shows no prompt.
     ''' </summary>
     Private Sub MapProviderComboBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles MapProviderComboBox.SelectedIndexChanged
+        If MapProviderComboBox.SelectedItem Is Nothing Then Return
         Dim providerName As String = MapProviderComboBox.SelectedItem.ToString()
         SetMapProvider(providerName)
         If _optionsLoaded AndAlso StamenProviders.Contains(providerName) AndAlso

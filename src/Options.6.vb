@@ -170,9 +170,12 @@ Partial Public Class Options
 
     Private Sub Button1_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         ' Runs on the UI thread, so the dialog is unresponsive until the optimize call returns.
-        ' The confirmation is then shown.
-        Main.MapControl1.Manager.OptimizeMapDb(Nothing)
-        MessageBox.Show("Cache database optimized.", "Done", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        ' The confirmation is then shown only if the optimize call succeeded.
+        If Main.MapControl1.Manager.OptimizeMapDb(Nothing) Then
+            MessageBox.Show("Cache database optimized.", "Done", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        Else
+            MessageBox.Show("The cache database could not be optimized right now.", "Optimize", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End If
     End Sub
 
 #Region "Map appearance"

@@ -689,11 +689,12 @@ Public Class PacketFilterForm
             End If
             textColor = If((e.State And DrawItemState.Selected) <> 0, SystemColors.HighlightText, e.ForeColor)
             Using textBrush As New SolidBrush(textColor)
-                Dim sf As New StringFormat With {
+                Using sf As New StringFormat With {
                     .LineAlignment = StringAlignment.Center,
                     .Trimming = StringTrimming.EllipsisCharacter
                 }
-                e.Graphics.DrawString(item.ToString(), e.Font, textBrush, textRect, sf)
+                    e.Graphics.DrawString(item.ToString(), e.Font, textBrush, textRect, sf)
+                End Using
             End Using
             e.DrawFocusRectangle()
         End If

@@ -379,7 +379,7 @@ NotInheritable Class PositionEncoder
         longitudeMinutesCode = (If(longitudeMinutes < 10, longitudeMinutes + 60, longitudeMinutes) + 28)
         longitudeHundredthsCode = longitudeHundredths + 28
 
-        Dim speedKnots As Integer = Math.Max(0, Math.Min(799, CInt(Math.Round(report.SpeedKnots, MidpointRounding.AwayFromZero))))
+        Dim speedKnots As Integer = If(report.IncludeCourseSpeed, Math.Max(0, Math.Min(799, CInt(Math.Round(report.SpeedKnots, MidpointRounding.AwayFromZero)))), 0)
         Dim courseDegrees As Integer = Math.Max(0, Math.Min(360, CInt(Math.Round(report.CourseDegrees, MidpointRounding.AwayFromZero))))
 
         ' With no speed the course is forced to 0.

@@ -16,5 +16,13 @@ Namespace PinPoint.Tests
                 Assert.Equal(bitClasses(i), actual)
             Next
         End Sub
+
+        ' With course and speed switched off, Mic-E sends no speed or course, as the other formats leave them out.
+        <Fact>
+        Public Sub MicELeavesOutSpeedAndCourseWhenTheyAreOff()
+            Dim moving As New PositionReportData With {.Latitude = 33.4275, .Longitude = -112.1, .SpeedKnots = 30, .CourseDegrees = 90}
+            Dim standing As New PositionReportData With {.Latitude = 33.4275, .Longitude = -112.1}
+            Assert.Equal(PositionEncoder.EncodeMicE(standing, MicEStatus.EnRoute).InfoField, PositionEncoder.EncodeMicE(moving, MicEStatus.EnRoute).InfoField)
+        End Sub
     End Class
 End Namespace

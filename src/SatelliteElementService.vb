@@ -370,7 +370,8 @@ Public NotInheritable Class SatelliteElementService
             SyncLock _lock
                 ' During a backoff _nextAttemptUtc lies in the future, so ticks return here
                 ' until that time has passed. MinValue lets every tick through.
-                If generation <> _generation OrElse utcNow < _nextAttemptUtc Then Return
+                generation = _generation
+                If Not _isRunning OrElse utcNow < _nextAttemptUtc Then Return
 
                 ' Example: with the list wanted and last fetched seven hours ago, the full
                 ' list is fetched, which also refreshes the ISS. With the list fetched two
@@ -536,7 +537,16 @@ Public NotInheritable Class SatelliteElementService
             amateurFetchedUtc = _amateurFetchedUtc
         End SyncLock
 
-        SaveCache(sets, issFetchedUtc, amateurFetchedUtc)
+        ' Sets and times saved meanwhile by DownloadCatalogNow are kept in the file.
+        Dim merged As New Dictionary(Of Integer, TleElements)()
+        Dim previous As CacheFile = ReadCacheFile()
+        If previous IsNot Nothing Then
+            MergeInto(merged, ParseCachedSets(previous))
+            If previous.IssFetchedUtc > issFetchedUtc Then issFetchedUtc = previous.IssFetchedUtc
+            If previous.AmateurFetchedUtc > amateurFetchedUtc Then amateurFetchedUtc = previous.AmateurFetchedUtc
+        End If
+        MergeInto(merged, sets)
+        SaveCache(merged.Values, issFetchedUtc, amateurFetchedUtc)
 
         If recoveryMessage IsNot Nothing Then
             RaiseEvent StatusMessage(recoveryMessage, EventSeverity.Info)

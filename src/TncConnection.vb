@@ -397,7 +397,7 @@ Friend NotInheritable Class TncConnection
         Select Case _settings.StopBits
             Case 1 : port.StopBits = StopBits.One
             Case 2 : port.StopBits = StopBits.Two
-            Case 0 : port.StopBits = StopBits.None
+            Case 0 : port.StopBits = StopBits.One
         End Select
 
         Select Case _settings.FlowControl
@@ -696,6 +696,9 @@ Friend NotInheritable Class TncConnection
             Log("SendSerialTNC: Sent " & text)
         Catch ex As Exception
             Log("!!Error in SendSerialTNC: " & ex.Message)
+            ' On the startup worker thread the error goes back to RunStartupSequence, which reports
+            ' it on the UI thread and stops the connection.
+            If _owner.InvokeRequired Then Throw
             ReportEvent("Could not send " & text & " to TNC. Error: " & ex.Message, EventSeverity.Error)
         End Try
     End Sub

@@ -263,7 +263,7 @@ Partial Class TncSettingsPanel
         'ModemRfSpeedComboBox
         '
         Me.ModemRfSpeedComboBox.FormattingEnabled = True
-        Me.ModemRfSpeedComboBox.Items.AddRange(New Object() {"300", "400", "600", "1200", "4800", "9600", "19800", "38400"})
+        Me.ModemRfSpeedComboBox.Items.AddRange(New Object() {"300", "400", "600", "1200", "4800", "9600", "19200", "38400"})
         Me.ModemRfSpeedComboBox.Location = New System.Drawing.Point(141, 295)
         Me.ModemRfSpeedComboBox.Margin = New System.Windows.Forms.Padding(3, 6, 3, 6)
         Me.ModemRfSpeedComboBox.Name = "ModemRfSpeedComboBox"

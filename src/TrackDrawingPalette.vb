@@ -279,6 +279,7 @@ Friend Class TrackDrawingPalette
             Case Keys.Back
                 ' Delete an individual placed waypoint via palette undo
                 e.Handled = True
+                e.SuppressKeyPress = True
                 RaiseEvent UndoRequested()
             ' Both keys finish the track. Neither abandons it.
             Case Keys.Enter, Keys.Escape

@@ -196,6 +196,9 @@ Friend Class TrackEditPalette
         ' added.
         AutoSize = True
         AutoSizeMode = AutoSizeMode.GrowAndShrink
+        ' A one-pixel padding keeps the strip inside the frame drawn in OnPaint.
+        Padding = New Padding(1)
+        strip.Dock = DockStyle.Fill
         Controls.Add(strip)
     End Sub
 

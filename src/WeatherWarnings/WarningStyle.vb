@@ -103,7 +103,7 @@ Namespace WeatherWarnings
                     ' here, so the result is a String.
                     Dim sig As String = If(vtec.Length >= 4, vtec(3), "")
                     Dim sigWord As String
-                    Select Case sig
+                    Select Case sig.ToUpperInvariant()
                         Case "W"
                             sigWord = "Warning"
                         Case "A"

@@ -149,7 +149,7 @@ Namespace WeatherWarnings
             If _isDisposed Then Return
             _isVisible = True
             _overlay.IsVisibile = True
-            SafeRefresh()
+            If _isEnabled Then UIInvoke(AddressOf RebuildOverlayPolygons) Else SafeRefresh()
         End Sub
 
         Public Sub Hide()
@@ -550,7 +550,6 @@ Namespace WeatherWarnings
             End SyncLock
 
             Try
-                _overlay.Polygons.Clear()
                 DisposePolygons()
 
                 For Each w In testList

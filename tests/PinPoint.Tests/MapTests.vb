@@ -23,7 +23,7 @@ Namespace PinPoint.Tests
     Public Class MapTests
         Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
-        ' The handler is chosen by its arguments: the map's Click has a second, empty handler in Main.17.vb.
+        ' The handler is chosen by its arguments: the map's Click has a second, empty handler in Main.RadarAndIss.vb.
         Private Shared Sub Invoke(mainForm As Main, handler As String, ParamArray args As Object())
             Dim types As Type() = args.Select(Function(arg) If(arg Is Nothing, GetType(Object), arg.GetType())).ToArray()
             GetType(Main).GetMethod(handler, Flags, Nothing, types, Nothing).Invoke(mainForm, args)

@@ -1,4 +1,0 @@
-Partial Class Options
-    Inherits System.Windows.Forms.Form
-
-End Class

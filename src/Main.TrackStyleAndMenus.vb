@@ -12,7 +12,7 @@ Partial Public Class Main
     Inherits System.Windows.Forms.Form
 
     '=========================================================================
-    ' Start-up reload of previously imported GIS imports (issue #80). Reads the
+    ' Start-up reload of previously imported GIS imports. Reads the
     ' catalogue of imported files persisted from the previous session and
     ' re-imports each one silently, restoring its chosen style and its
     ' show/hide state. A file that has since been deleted or moved is skipped
@@ -46,7 +46,7 @@ Partial Public Class Main
                         Continue For
                     End If
 
-                    ' The remembered style (issue #79). Only a saved style is
+                    ' The remembered style. Only a saved style is
                     ' honoured, so a re-import restores the user's last pick and
                     ' otherwise keeps the file's own look.
                     Dim style As TrackImportStyle = Nothing

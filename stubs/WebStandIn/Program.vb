@@ -1,4 +1,4 @@
-' Stand-in for the fixed web services PinPoint calls (shared notes jobs.md B4): an HTTP proxy on 127.0.0.1. The program
+' Stand-in for the fixed web services PinPoint calls: an HTTP proxy on 127.0.0.1. The program
 ' runs with https_proxy/http_proxy pointing here; for "CONNECT host:443" this answers 200, takes the TLS handshake
 ' itself with the certificate of the PKCS#12 file (its names cover every host; the start command makes it with a test
 ' CA that cert-sync trusts), then reads the requests inside the tunnel and answers them as that host (Services.vb).

@@ -164,7 +164,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J25: View > Aircraft List opened while ADS-B is on lists the aircraft of the last scan
+        ' View > Aircraft List opened while ADS-B is on lists the aircraft of the last scan
         ' at once, without waiting for the next one.
         <Fact>
         Public Sub AircraftListOpenedWhileAdsbIsOnListsTheAircraftAtOnce()
@@ -187,7 +187,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J19: "Send to APRS" on an aircraft (from the list or its details), confirmed, sends it
+        ' "Send to APRS" on an aircraft (from the list or its details), confirmed, sends it
         ' on APRS-IS as an object at once; choosing it again stops it and sends its kill.
         <Fact>
         Public Sub AircraftSentToAprsGoesOutAsAnObjectAndStopSendsItsKill()
@@ -240,7 +240,7 @@ Namespace PinPoint.Tests
             Return line & (line.Sum(Function(c) If(Char.IsDigit(c), AscW(c) - AscW("0"c), If(c = "-"c, 1, 0))) Mod 10)
         End Function
 
-        ' J23: Map > ISS & Satellites with an ISS element set saved as the last CelesTrak answer:
+        ' Map > ISS & Satellites with an ISS element set saved as the last CelesTrak answer:
         ' the marker stands where that orbit puts the ISS now. The set starts the orbit at its
         ' ascending node this very second, so a plain Kepler orbit gives the place; what SGP4
         ' adds to it (about 0.06 degrees here) is well inside the 0.2 degrees allowed.

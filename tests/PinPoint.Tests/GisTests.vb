@@ -15,7 +15,7 @@ Namespace PinPoint.Tests
     Public Class GisTests
         Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
-        ' J38 and J39: a KMZ's or GeoJSON file's point, line and polygon land on the map and are counted;
+        ' A KMZ's or GeoJSON file's point, line and polygon land on the map and are counted;
         ' a KMZ that is no zip, or a GeoJSON file that is no JSON, gives its error.
         <Theory>
         <InlineData("KMZ/KML", "KMZ Import Error|Error loading KMZ/KML file:")>
@@ -65,7 +65,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J41: with a GPX import on the map, File > Export, "Export My Additions", GPX writes the waypoint the user placed and nothing imported.
+        ' With a GPX import on the map, File > Export, "Export My Additions", GPX writes the waypoint the user placed and nothing imported.
         <Fact>
         Public Sub ExportOfMyAdditionsToGpxWritesTheDrawnWaypointAndNoImportedItem()
             Dim folder As String = NewFolder()
@@ -102,7 +102,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J42: File > Import Map Cache adds the file's tiles to the tile cache; Options > Purge deletes every one of them.
+        ' File > Import Map Cache adds the file's tiles to the tile cache; Options > Purge deletes every one of them.
         <Fact>
         Public Sub TilesOfAnImportedMapCacheAreAllDeletedByPurge()
             Dim folder As String = NewFolder()
@@ -149,7 +149,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J55: right after an export nothing is new and Exit asks nothing; a waypoint added after that export brings the export question.
+        ' Right after an export nothing is new and Exit asks nothing; a waypoint added after that export brings the export question.
         <Fact>
         Public Sub ExitAsksToExportAWaypointAddedAfterTheLastExportAndNothingWhenNothingIsNew()
             Dim folder As String = NewFolder()

@@ -143,7 +143,7 @@ Namespace PinPoint.Tests
             Return _main._treeNodeCache(key).Nodes.Cast(Of TreeNode)().Select(Function(node) node.Text).ToList()
         End Function
 
-        ' J02: Tools > Connect APRS-IS sends the login with the range filter; the verified
+        ' Tools > Connect APRS-IS sends the login with the range filter; the verified
         ' logresp shows the server and lets a line (here an F1 beacon) through.
         <Fact>
         Public Sub ConnectAprsIsLogsInAndVerifiedLoginLetsLinesThrough()
@@ -176,7 +176,7 @@ Namespace PinPoint.Tests
             Assert.Equal("APRS-IS: Off", _main.APRSISStatusLabel.Text)
         End Sub
 
-        ' J03: Tools > Connect TNC reaches a network KISS TNC; a frame it hears shows the station
+        ' Tools > Connect TNC reaches a network KISS TNC; a frame it hears shows the station
         ' in the RF positions of Last Heard; a click on the TNC label disconnects.
         <Fact>
         Public Sub NetworkKissTncShowsHeardStationAndDisconnects()
@@ -208,7 +208,7 @@ Namespace PinPoint.Tests
             Assert.Equal("TNC: Off", _main.TNCStatusLabel.Text)
         End Sub
 
-        ' J06: the RX iGate relays an RF packet to APRS-IS with qAR and my call; packets whose path
+        ' The RX iGate relays an RF packet to APRS-IS with qAR and my call; packets whose path
         ' says NOGATE or RFONLY stay on RF.
         <Fact>
         Public Sub RxIGateRelaysRfPacketsButNotNogateOrRfonly()
@@ -225,7 +225,7 @@ Namespace PinPoint.Tests
             Assert.Equal("K1GAT>APRS,WIDE1-1,qAR,K1ME-9:!" & Position & "-gate me", reader.ReadLine())
         End Sub
 
-        ' J07: Tools > Send Position Beacon sends the position to APRS-IS with the fields chosen
+        ' Tools > Send Position Beacon sends the position to APRS-IS with the fields chosen
         ' for it: altitude on, course and speed off.
         <Fact>
         Public Sub SendPositionBeaconSendsTheChosenFormatToAprsIs()
@@ -245,7 +245,7 @@ Namespace PinPoint.Tests
             Assert.Equal("K1ME-9>" & Global.PinPoint.Main.toCallVersionNumber & ",TCPIP*:!4903.50N/07201.75W>/A=001234Mobile", reader.ReadLine())
         End Sub
 
-        ' J08: with beaconing on, a schedule that falls due sends; a click on the Beacon label
+        ' With beaconing on, a schedule that falls due sends; a click on the Beacon label
         ' pauses it, and the next due time sends nothing.
         <Fact>
         Public Sub DueScheduleBeaconsUntilTheBeaconLabelPausesIt()
@@ -269,7 +269,7 @@ Namespace PinPoint.Tests
             Assert.True(NothingMoreSent())
         End Sub
 
-        ' J18: a wxnow.txt from the local weather station goes to APRS-IS as a weather report of the
+        ' A wxnow.txt from the local weather station goes to APRS-IS as a weather report of the
         ' station's own callsign and position when the send timer ticks.
         <Fact>
         Public Sub LocalWeatherFileIsSentAsWeatherReport()

@@ -68,7 +68,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub AddressSearchListsThePlacesOfTheReplyAndAsksForAQuery()
-            ' J27: the service's address is fixed, so the dialog's HttpClient is swapped for one whose
+            ' The service's address is fixed, so the dialog's HttpClient is swapped for one whose
             ' handler answers with a reply in the service's JSON format.
             Dim service As New SearchService(
                 "[{""place_id"":1,""lat"":""42.3554"",""lon"":""-71.0605"",""display_name"":""Boston, Suffolk County, Massachusetts, United States"",""type"":""city"",""boundingbox"":[""42.2279"",""42.3969"",""-71.1912"",""-70.8044""]}," &
@@ -112,7 +112,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub ProviderChosenInOptionsIsTheMapsAndItsTilesCarryTheKey()
-            ' J28: the Carto providers join the list when the map loads (MapControl1_Load).
+            ' The Carto providers join the list when the map loads (MapControl1_Load).
             Dim settings As PinPointSettings = PinPointSettings.Default
             Dim saved As Object() = {settings.mapProvider, settings.mapCartoApiKey, settings.aprsMyCallsign}
             Dim map As GMapControl = PinPointForms.Forms.Main.MapControl1
@@ -164,7 +164,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub StationMenuGivesDistanceAndBearingAndQrzOpensTheCallWithoutSsid()
-            ' J29: the URL the program opens reaches xdg-open (through the shim scripts/test.sh preloads,
+            ' The URL the program opens reaches xdg-open (through the shim scripts/test.sh preloads,
             ' as a desktop would), so an xdg-open first on PATH records the URL.
             Dim folder As String = Path.Combine(Path.GetTempPath(), "browser-" & Guid.NewGuid().ToString("N"))
             Dim opened As String = Path.Combine(folder, "opened")
@@ -212,7 +212,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub ClearStationsLeavesOnlyMyMarkerAndEmptiesLastHeardPositions()
-            ' J31: the station is heard as the receive path hears it, set up as MapControl1_Load does.
+            ' The station is heard as the receive path hears it, set up as MapControl1_Load does.
             Dim settings As PinPointSettings = PinPointSettings.Default
             Dim savedShowMyPosition As Boolean = settings.mapShowMyPosition
             Dim savedStations As Collection = Main.stations
@@ -249,7 +249,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub AddedWaypointIsOnTheMapWithItsNameAndIcon()
-            ' J33: the dialog's shared icon choice carries over, so it is put back afterwards.
+            ' The dialog's shared icon choice carries over, so it is put back afterwards.
             Dim mainForm As Main = PinPointForms.Forms.Main
             Dim tableField As FieldInfo = GetType(waypointEdit).GetField("symbolTable", BindingFlags.NonPublic Or BindingFlags.Static)
             Dim codeField As FieldInfo = GetType(waypointEdit).GetField("symbolID", BindingFlags.NonPublic Or BindingFlags.Static)
@@ -286,7 +286,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub DrawnPointsMakeANamedTrackAndMeasureShowsTheGreatCircleDistance()
-            ' J34: the map context items "Start Drawing Track" and "Measure Distance" (added by
+            ' The map context items "Start Drawing Track" and "Measure Distance" (added by
             ' MapControl1_Load) run these handlers; clicks and moves reach the map's handlers.
             Dim savedOverlay As GMapOverlay = Main.routesOverlay
             Dim saved As Object() = {Main._mouseLatitude, Main._mouseLongitude, Main._metric}
@@ -327,7 +327,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub ScaleBarAtZoom10AndLatitude45Shows10KmOver93Pixels()
-            ' J35: MapControl1_Load adds DrawMapScale to the map's Paint event. 150 px at zoom 10 and
+            ' MapControl1_Load adds DrawMapScale to the map's Paint event. 150 px at zoom 10 and
             ' latitude 45 span 16.2 km, so the bar shows 10 km: 150 * 10 / 16.2 = 93 px from x = 14.
             Dim settings As PinPointSettings = PinPointSettings.Default
             Dim savedShowScale As Boolean = settings.mapShowScale
@@ -362,7 +362,7 @@ Namespace PinPoint.Tests
 
         <Fact>
         Public Sub SaveMapAsImageWritesAPngOfTheMap()
-            ' J36: the save dialog is answered with a file name and Save.
+            ' The save dialog is answered with a file name and Save.
             Dim folder As String = Path.Combine(Path.GetTempPath(), "mapimage-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(folder)
             Dim file As String = Path.Combine(folder, "map.png")

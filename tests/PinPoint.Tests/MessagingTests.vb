@@ -162,7 +162,7 @@ Namespace PinPoint.Tests
             Next
         End Sub
 
-        ' J11: Tools > Send Bulletin (F3). An empty text is refused with a message box and nothing
+        ' Tools > Send Bulletin (F3). An empty text is refused with a message box and nothing
         ' goes out; the bulletin then goes to BLN1 without a message number.
         <Fact>
         Public Sub BulletinGoesOutWithoutANumberAndAnEmptyOneIsRefused()
@@ -188,7 +188,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J12 to J14: the SMS (F4), EMAIL-2 (F5) and Winlink (F7) items take one path: the compose
+        ' The SMS (F4), EMAIL-2 (F5) and Winlink (F7) items take one path: the compose
         ' dialog opens addressed to the gateway, with the gateway's address form as the text.
         <Theory>
         <InlineData("SendSMSToolStripMenuItem", "SMS", "@number")>
@@ -217,7 +217,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J15: View > ANSRVR Groups, Join: ANSRVR is first asked about the group, and "J HOTG" goes
+        ' View > ANSRVR Groups, Join: ANSRVR is first asked about the group, and "J HOTG" goes
         ' out when it answers. Once joined, a message to the group shows in the group's tab.
         <Fact>
         Public Sub JoinSendsJoinToAnsrvrAndAGroupMessageLandsInItsGroupOrItsToast()

@@ -8,7 +8,7 @@ Imports PinPointSettings = PinPoint.My.MySettings
 
 Namespace PinPoint.Tests
     ''' <summary>
-    ''' Tools > Connect TNC with a serial text-mode TNC (J03). A pseudo-terminal made with socat plays the TNC: its
+    ''' Tools > Connect TNC with a serial text-mode TNC. A pseudo-terminal made with socat plays the TNC: its
     ''' device is linked as /dev/ttyUSB&lt;n&gt;, so that the port list has it, and what the program writes to it lands
     ''' in a file. Mono's SerialPort opens it with the shim that scripts/test.sh preloads.
     ''' </summary>

@@ -57,7 +57,7 @@ Namespace PinPoint.Tests
             PinPointSettings.Default.Save()
         End Sub
 
-        ' J45: the GPS reader hands a GGA fix and a two-part GSV set to processGPSSentence, which fills the dashboard.
+        ' The GPS reader hands a GGA fix and a two-part GSV set to processGPSSentence, which fills the dashboard.
         <Fact>
         Public Sub GgaAndGsvSentencesFillTheGpsDashboard()
             Dim mainForm As New Main()
@@ -89,7 +89,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J46: a frame from a network KISS TNC (a loopback listener) and a line from the APRS-IS reader show
+        ' A frame from a network KISS TNC (a loopback listener) and a line from the APRS-IS reader show
         ' in the monitor opened from the View menu; its Clear button empties it.
         <Fact>
         Public Sub TncAndAprsIsLinesShowInTheCommMonitorAndClearEmptiesIt()
@@ -136,7 +136,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J47: two events written while the Events window is hidden show "2 Events" in the status bar;
+        ' Two events written while the Events window is hidden show "2 Events" in the status bar;
         ' clicking that label opens the window and the label goes. Runs on a thread of its own, whose
         ' default Main and EventsList are new, as the program's UI thread has them.
         <Fact>
@@ -173,7 +173,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J48: View > Save Current Window Sizes / Positions keeps where the windows are; the restore a start
+        ' View > Save Current Window Sizes / Positions keeps where the windows are; the restore a start
         ' runs (resetWindows) brings them back, and View > Reset puts the defaults back.
         <Fact>
         Public Sub SavedWindowPlacesComeBackAndResetRestoresTheDefaults()
@@ -215,7 +215,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J49: View > Credits, Copyrights and License shows the program's version.
+        ' View > Credits, Copyrights and License shows the program's version.
         <Fact>
         Public Sub AboutShowsTheProgramVersion()
             Dim mainForm As New Main()
@@ -240,7 +240,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J51: the update address answers with one build number (fixed https host, so its reply is handed to
+        ' The update address answers with one build number (fixed https host, so its reply is handed to
         ' ShowUpdateCheckResult as the update timer does): a newer one shows "New Version Available!"; a reply
         ' that is no number is logged and leaves the label.
         <Fact>
@@ -265,7 +265,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J53: Tools > Mute Sounds turns _mute, its tick and the soundMute setting on, and off again.
+        ' Tools > Mute Sounds turns _mute, its tick and the soundMute setting on, and off again.
         ' play() plays only while _mute is False; under Mono its PlaySound (winmm.dll) can neither play nor
         ' be seen, so the test checks the flag play() reads rather than a sound.
         <Fact>
@@ -291,7 +291,7 @@ Namespace PinPoint.Tests
             End Try
         End Sub
 
-        ' J54: with debugOn, the start's initLogfile writes the debug log with its banner.
+        ' With debugOn, the start's initLogfile writes the debug log with its banner.
         <Fact>
         Public Sub DebugOnWritesTheLogFileWithItsBanner()
             Dim settings As PinPointSettings = PinPointSettings.Default

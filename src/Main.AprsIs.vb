@@ -784,9 +784,7 @@ Partial Public Class Main
         If fileDialog.ShowDialog() = DialogResult.OK Then
             Log("ImportMapCacheToolStripMenuItem_Click: Import " & fileDialog.FileName)
             Try
-                Dim file As String
-                file = fileDialog.FileName
-                MapControl1.Manager.ImportFromGMDB(file)
+                MapControl1.Manager.ImportFromGMDB(fileDialog.FileName)
             Catch ex As Exception
                 Log("!!Error in ImportMapCacheToolStripMenuItem_Click: " & ex.Message)
                 EventsList.Write("Could not import map cache file " & fileDialog.FileName & ": " & ex.Message, EventSeverity.Error)

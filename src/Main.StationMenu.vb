@@ -689,7 +689,7 @@ Partial Public Class Main
             ContextMenuStrip1.Items.Remove(menuItem)
             menuItem.Dispose()
             ' Link items own an underlined font of their own; the shared menu font is kept.
-            If itemFont IsNot Nothing AndAlso itemFont IsNot LastheardToolStripMenuItem.Font AndAlso itemFont.Underline Then itemFont.Dispose()
+            If itemFont.Underline Then itemFont.Dispose()
         Next
         ' Clearing resets the count that ShowStationWeatherInMenu adds to its insert position on
         ' the next opening.

@@ -6,12 +6,12 @@ Public Class NewProgressBar
     End Sub
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
-        Dim rec As Rectangle = e.ClipRectangle
+        Dim rec As Rectangle = Me.ClientRectangle
 
-        ' Fill width is Value/Maximum of the clip width, minus 4: width 200 at 50 of 100 gives 96.
+        ' Fill width is Value/Maximum of the control width, minus 4: width 200 at 50 of 100 gives 96.
         rec.Width = CInt(Fix(rec.Width * (Value / Maximum))) - 4
         If ProgressBarRenderer.IsSupported Then
-            ProgressBarRenderer.DrawHorizontalBar(e.Graphics, e.ClipRectangle)
+            ProgressBarRenderer.DrawHorizontalBar(e.Graphics, Me.ClientRectangle)
         End If
         rec.Height = rec.Height - 4
         e.Graphics.FillRectangle(Brushes.DarkBlue, 2, 2, rec.Width, rec.Height)
